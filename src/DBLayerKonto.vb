@@ -1,8 +1,8 @@
-Imports TORTERIO
-Imports TORTERIO.BLL
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.BLL
+Imports ISH.XMLStructure
 Public Class DBLayerKonto
-	Public Shared Function GetKontoAlle(ByVal ds As TORTERIODataSource) As DataTable
+	Public Shared Function GetKontoAlle(ByVal ds As ISHDataSource) As DataTable
 		Try
 			Dim strSQL As String = ""
 
@@ -22,7 +22,7 @@ Public Class DBLayerKonto
 	End Function
 
 
-	Public Shared Function UpdateKontodaten(ByVal ds As TORTERIODataSource, ByVal dr As DataRow) As Boolean
+	Public Shared Function UpdateKontodaten(ByVal ds As ISHDataSource, ByVal dr As DataRow) As Boolean
 		Try
 			Dim objUpdate As New InsertUpateManager(ds, "T_FM_KONTEN")
 
@@ -41,7 +41,7 @@ Public Class DBLayerKonto
 	''' <summary>
 	''' A new account starts with its number as its name as well.
 	''' </summary>
-	Public Shared Function InsertKonto(ByVal ds As TORTERIODataSource, ByVal KontoNr As String) As Boolean
+	Public Shared Function InsertKonto(ByVal ds As ISHDataSource, ByVal KontoNr As String) As Boolean
 		Try
 			Dim objAdd As New InsertUpateManager(ds, "T_FM_KONTEN")
 
@@ -61,7 +61,7 @@ Public Class DBLayerKonto
 	''' The two deletes run as separate statements. If the second throws, the account row is already
 	''' gone, its assignments remain, and False is returned.
 	''' </summary>
-	Public Shared Function DeleteKontoByKontoUID(ByVal ds As TORTERIODataSource, ByVal Konto_UID As String) As Boolean
+	Public Shared Function DeleteKontoByKontoUID(ByVal ds As ISHDataSource, ByVal Konto_UID As String) As Boolean
 		Try
 			' Account and assignment rows are matched by the UID as text.
 			Dim strSQL As String = "delete from t_fm_konten where konto_uid='" & SqlText(Konto_UID) & "'"
@@ -78,7 +78,7 @@ Public Class DBLayerKonto
 		End Try
 	End Function
 
-	Public Shared Function GetKontoBereiche(ByVal ds As TORTERIODataSource) As DataTable
+	Public Shared Function GetKontoBereiche(ByVal ds As ISHDataSource) As DataTable
 		Try
 			Dim strSQL As String = "Select *  from t_fm_konten_bereich order by konto_bereich_name"
 
@@ -91,7 +91,7 @@ Public Class DBLayerKonto
 		End Try
 	End Function
 
-	Public Shared Function GetKontoBereicheZuweisungen(ByVal ds As TORTERIODataSource, KontoUID As String) As DataTable
+	Public Shared Function GetKontoBereicheZuweisungen(ByVal ds As ISHDataSource, KontoUID As String) As DataTable
 		Try
 			Dim strSQL As String = "Select * From T_FM_KONTEN_BEREICH_ASSIGN Where konto_uid ='" & SqlText(KontoUID) & "'"
 
@@ -107,7 +107,7 @@ Public Class DBLayerKonto
 	''' <summary>
 	''' Errors are only logged, so the caller cannot tell whether the area was added.
 	''' </summary>
-	Public Shared Sub InsertNeuenBereich(ByVal ds As TORTERIODataSource, ByVal Bereichname As String, ParentId As String)
+	Public Shared Sub InsertNeuenBereich(ByVal ds As ISHDataSource, ByVal Bereichname As String, ParentId As String)
 		Try
 
 			Dim ObjAdd As New InsertUpateManager(ds, "T_FM_KONTEN_BEREICH")
@@ -126,7 +126,7 @@ Public Class DBLayerKonto
 	''' Moves an area in the tree by rewriting its parent UID. True is returned even when no row has
 	''' this KontoID.
 	''' </summary>
-	Public Shared Function SetNewBereichParentID(ByVal ds As TORTERIODataSource, ByVal newKontoParentID As String, KontoID As String) As Boolean
+	Public Shared Function SetNewBereichParentID(ByVal ds As ISHDataSource, ByVal newKontoParentID As String, KontoID As String) As Boolean
 		Try
 			Dim strSQL As String
 			strSQL = "update T_FM_KONTEN_BEREICH Set KONTO_BEREICH_PARENT_UID='" & SqlText(newKontoParentID) & "' where KONTO_BEREICH_UID ='" & SqlText(KontoID) & "'"
@@ -145,7 +145,7 @@ Public Class DBLayerKonto
 	''' Only the area with this UID and its assignments are deleted. Areas whose parent UID points
 	''' to it are left as they are.
 	''' </summary>
-	Public Shared Function DelBereichByBereichUID(ByVal ds As TORTERIODataSource, ByVal BereichUID As String) As Boolean
+	Public Shared Function DelBereichByBereichUID(ByVal ds As ISHDataSource, ByVal BereichUID As String) As Boolean
 		Try
 			Dim strSQL As String
 
@@ -161,7 +161,7 @@ Public Class DBLayerKonto
 			Return False
 		End Try
 	End Function
-	Public Shared Function InsertKontoBereichZuweisung(ByVal ds As TORTERIODataSource, ByVal KontoUID As String, KontoBereichUID As String) As Boolean
+	Public Shared Function InsertKontoBereichZuweisung(ByVal ds As ISHDataSource, ByVal KontoUID As String, KontoBereichUID As String) As Boolean
 		Try
 			Dim objAdd As New InsertUpateManager(ds, "T_FM_KONTEN_BEREICH_ASSIGN")
 
@@ -180,7 +180,7 @@ Public Class DBLayerKonto
 	''' <summary>
 	''' Removes only this account/area pair. True is returned even when no row matched.
 	''' </summary>
-	Public Shared Function DeletetKontoBereichZuweisung(ByVal ds As TORTERIODataSource, ByVal KontoUID As String, KontoBereichUID As String) As Boolean
+	Public Shared Function DeletetKontoBereichZuweisung(ByVal ds As ISHDataSource, ByVal KontoUID As String, KontoBereichUID As String) As Boolean
 		Try
 			Dim strSQL As String = "delete from T_FM_KONTEN_BEREICH_ASSIGN" & vbNewLine
 			strSQL &= "where konto_uid='" & SqlText(KontoUID) & "'" & vbNewLine

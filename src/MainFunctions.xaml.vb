@@ -2,11 +2,11 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Controls.Primitives
 Imports System.Windows.Data
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.PropertyService
-Imports TORTERIO.LogHandler
-Imports TORTERIO.BLL
-Imports TORTERIO.PlugInLib
+Imports ISH.XMLStructure
+Imports ISH.PropertyService
+Imports ISH.LogHandler
+Imports ISH.BLL
+Imports ISH.PlugInLib
 Imports RKVView.Shared.Evsavik
 Imports Secure.Interface
 
@@ -16,7 +16,7 @@ Partial Public Class MainFunctions
 
 #Region "Declares"
 
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
     Private WithEvents m_ViewModel As RechnungMainViewModel
     Private m_Status As RechnungList.ModeEnumRechnung
     Public Event CloseWindow As System.EventHandler
@@ -32,7 +32,7 @@ Partial Public Class MainFunctions
 
 #Region "New"
 
-    Public Sub New(ByVal ds As TORTERIODataSource, ByVal Rechnung As DataRowView, ByVal status As RechnungList.ModeEnumRechnung, ByVal secPol As ISecurityPolicy, ByVal pluginmanager As PlugInManager)
+    Public Sub New(ByVal ds As ISHDataSource, ByVal Rechnung As DataRowView, ByVal status As RechnungList.ModeEnumRechnung, ByVal secPol As ISecurityPolicy, ByVal pluginmanager As PlugInManager)
         Try
             InitializeComponent()
             m_ds = ds
@@ -40,7 +40,7 @@ Partial Public Class MainFunctions
             m_secPolicy = secPol
             ' Copying has its own policy, looked up by name, independent of the directory policy
             ' passed in.
-            m_secPolicyCopyRechnung = TORTERIOPlugIn.DRARALIOSecurityProvider.GetInheritedSecPolicy("RechnungsverwaltungCopyRechnung")
+            m_secPolicyCopyRechnung = ISHPlugIn.LROOESecurityProvider.GetInheritedSecPolicy("RechnungsverwaltungCopyRechnung")
             m_PluginManager = pluginmanager
 
             ' Only the exact text "True" selects the old view model; a missing setting falls back

@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports Microsoft.Practices.Prism.Commands
 Imports System.Windows
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.IO
 Imports Microsoft.Practices.Unity
 
@@ -10,7 +10,7 @@ Partial Public Class MainFunctionsViewModel
 
 #Region "Member"
 
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
     Private m_Status As RechnungList.ModeEnumRechnung
     Private m_selectProjektNR As DataView
     Private m_selectedProjektNR As DataRowView
@@ -64,9 +64,9 @@ Partial Public Class MainFunctionsViewModel
     Private m_WID As Integer = 10
 
 
-    Private m_PluingManager As TORTERIO.PlugInLib.PlugInManager
+    Private m_PluingManager As ISH.PlugInLib.PlugInManager
 
-    Private m_SecPolicyZusatzinfoDefault As TORTERIOPlugIn.DRARALIOSecurityPolicy
+    Private m_SecPolicyZusatzinfoDefault As ISHPlugIn.LROOESecurityPolicy
     Public Const ProvidedNameRechnungsverwaltungAddDefaultInformation As String = "Rechnungsverwaltung_AddDefaultInformation"
 
 
@@ -447,7 +447,7 @@ Partial Public Class MainFunctionsViewModel
 #Region "Konstruktor"
 
 
-    Public Sub New(ds As TORTERIODataSource, Rechnung As DataRowView, status As RechnungList.ModeEnumRechnung, secPolicy As Secure.Interface.ISecurityPolicy, pluingmanager As TORTERIO.PlugInLib.PlugInManager)
+    Public Sub New(ds As ISHDataSource, Rechnung As DataRowView, status As RechnungList.ModeEnumRechnung, secPolicy As Secure.Interface.ISecurityPolicy, pluingmanager As ISH.PlugInLib.PlugInManager)
         m_ds = ds
         m_Status = status
         m_secPolicy = secPolicy
@@ -471,13 +471,13 @@ Partial Public Class MainFunctionsViewModel
 
         ' Policy for maintaining default additional information. Its GroupLevel and AllowWrite
         ' gate the type lock, the reset on type change and EditZusatzDefaultCommand.
-        m_SecPolicyZusatzinfoDefault = TORTERIOPlugIn.DRARALIOSecurityProvider.GetInheritedSecPolicy(ProvidedNameRechnungsverwaltungAddDefaultInformation)
+        m_SecPolicyZusatzinfoDefault = ISHPlugIn.LROOESecurityProvider.GetInheritedSecPolicy(ProvidedNameRechnungsverwaltungAddDefaultInformation)
 
 
         ' Called with the same m_CatID and m_WID that OnRechnungAnzeigen passes to FDoc. This
         ' runs every time the screen is created.
-        TORTERIO.BLL.FMDocuments.CreateCategory(m_ds, m_CatID, "Rechnungsverwaltung", "RECHNUNGSVERWALTUNG", "Rechnungsverwaltung")
-        TORTERIO.BLL.FMDocuments.CreateWord(m_ds, m_CatID, m_WID, "RECHNUNGSVERWALTUNG")
+        ISH.BLL.FMDocuments.CreateCategory(m_ds, m_CatID, "Rechnungsverwaltung", "RECHNUNGSVERWALTUNG", "Rechnungsverwaltung")
+        ISH.BLL.FMDocuments.CreateWord(m_ds, m_CatID, m_WID, "RECHNUNGSVERWALTUNG")
 
         LoadProjektnr()
         LoadFirmen()
@@ -548,7 +548,7 @@ Partial Public Class MainFunctionsViewModel
             SelectProjektNr = tblProjekt.DefaultView
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
         End Try
     End Sub
     Private Sub LoadFirmen()
@@ -557,15 +557,15 @@ Partial Public Class MainFunctionsViewModel
             ' Neu and Bearbeiten pass different first flags to GetAlleFirmen. Any other status
             ' leaves the list empty.
             If m_Status = RechnungList.ModeEnumRechnung.Neu Then
-                tbl = TORTERIO.BLL.FMFirmen.GetAlleFirmen(m_ds, True, True)
+                tbl = ISH.BLL.FMFirmen.GetAlleFirmen(m_ds, True, True)
             ElseIf m_Status = RechnungList.ModeEnumRechnung.Bearbeiten Then
-                tbl = TORTERIO.BLL.FMFirmen.GetAlleFirmen(m_ds, False, True)
+                tbl = ISH.BLL.FMFirmen.GetAlleFirmen(m_ds, False, True)
             End If
 
             SelectFirmen = tbl.DefaultView
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
         End Try
     End Sub
     Private Sub LoadFirmenIntern()
@@ -576,12 +576,12 @@ Partial Public Class MainFunctionsViewModel
             SelectFirmenIntern = tbl.DefaultView
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
         End Try
     End Sub
     Private Sub LoadLiegenschaft()
         Try
-            Dim tbl As DataTable = TORTERIO.BLL.FMObjektLayer.GetAlleObjekteMitLiegenschaften(m_ds, True, "namegesamt")
+            Dim tbl As DataTable = ISH.BLL.FMObjektLayer.GetAlleObjekteMitLiegenschaften(m_ds, True, "namegesamt")
 
 
             InsertLeerzeileToDatatable(tbl, "RKVID", "Wirtschaftskoerper")
@@ -599,7 +599,7 @@ Partial Public Class MainFunctionsViewModel
 
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
         End Try
     End Sub
     Private Sub LoadSachbearbeiter(ByRef tRechnung As DataRowView)
@@ -623,7 +623,7 @@ Partial Public Class MainFunctionsViewModel
             SelectRechnungstypen = tbl
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
         End Try
     End Sub
     Private Sub LoadSatzart()
@@ -636,7 +636,7 @@ Partial Public Class MainFunctionsViewModel
             SelectSatzarten = tbl.DefaultView
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
         End Try
     End Sub
     Private Sub LoadSubkonto()
@@ -647,7 +647,7 @@ Partial Public Class MainFunctionsViewModel
             SelectSubkonto = tbl.DefaultView
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
         End Try
     End Sub
 
@@ -701,7 +701,7 @@ Partial Public Class MainFunctionsViewModel
 
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
         End Try
     End Sub
 
@@ -723,7 +723,7 @@ Partial Public Class MainFunctionsViewModel
             SelectJahre = tbl.DefaultView
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler beim Laden der Jahre", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler beim Laden der Jahre", ex)
         End Try
     End Sub
     Private Sub LoadDienststellen()
@@ -734,7 +734,7 @@ Partial Public Class MainFunctionsViewModel
 
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
         End Try
     End Sub
     Private Sub LoadSofortmassnahmen()
@@ -764,7 +764,7 @@ Partial Public Class MainFunctionsViewModel
             tbl.Rows.Add(tRow)
             SelectSofortmassnahmen = tbl.DefaultView
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
         End Try
     End Sub
     Private Sub LoadZusatzinfos()
@@ -784,7 +784,7 @@ Partial Public Class MainFunctionsViewModel
             AddHandler dt.RowChanged, New DataRowChangeEventHandler(AddressOf ZusatzInfoChanged)
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
         End Try
 
     End Sub
@@ -796,7 +796,7 @@ Partial Public Class MainFunctionsViewModel
 
             SelectKostenart = tbl.DefaultView
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
         End Try
     End Sub
 
@@ -830,7 +830,7 @@ Partial Public Class MainFunctionsViewModel
 
 
             'select Default Rechnungstyp
-            Dim selTyp As String = TORTERIO.PropertyService.Get("RKVView.Rechnungsverwaltung.DefaultRechnungsTyp", "")
+            Dim selTyp As String = ISH.PropertyService.Get("RKVView.Rechnungsverwaltung.DefaultRechnungsTyp", "")
             If selTyp <> "" Then
                 For Each drv As Object In SelectRechnungstypen
                     If drv("RechnungsTyp").ToString.ToLower = selTyp.ToLower Then
@@ -840,7 +840,7 @@ Partial Public Class MainFunctionsViewModel
                 Next
             End If
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(MainFunctionsViewModel), "Fehler" + vbNewLine + ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(MainFunctionsViewModel), "Fehler" + vbNewLine + ex.Message, ex)
         End Try
     End Sub
 
@@ -908,7 +908,7 @@ Partial Public Class MainFunctionsViewModel
 
 
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(MainFunctionsViewModel), "Fehler beim Speichern(OnSave) " + vbNewLine + ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(MainFunctionsViewModel), "Fehler beim Speichern(OnSave) " + vbNewLine + ex.Message, ex)
 
         End Try
 
@@ -937,7 +937,7 @@ Partial Public Class MainFunctionsViewModel
             End If
 
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(MainFunctionsViewModel), "Fehler beim Speichern(OnCanSave) " & vbNewLine & ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(MainFunctionsViewModel), "Fehler beim Speichern(OnCanSave) " & vbNewLine & ex.Message, ex)
         End Try
     End Function
     Private Function OnCanCopy(param As Object) As Boolean
@@ -962,7 +962,7 @@ Partial Public Class MainFunctionsViewModel
             End If
 
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(MainFunctionsViewModel), "Fehler beim Speichern(OnCanCopy) " & vbNewLine & ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(MainFunctionsViewModel), "Fehler beim Speichern(OnCanCopy) " & vbNewLine & ex.Message, ex)
         End Try
     End Function
     Public ReadOnly Property RechnungAnzeigen() As DelegateCommand(Of Object)
@@ -976,11 +976,11 @@ Partial Public Class MainFunctionsViewModel
         If Not IsDBNull(LoadRechnung.Row("autoid")) Then
             m_Rechnungsnr = LoadRechnung.Row("RechnungsNr")
 
-            Dim tDoc As New TORTERIO.BLL.DRARALIO.FDoc(m_ds, m_PluingManager, m_CatID, m_WID, LoadRechnung.Row("autoid"), m_secPolicy.AllowWrite, TORTERIO.PropertyService.Get("RKVView.Rechnungsverwaltung.DokumentenUpload", "d: \Temp"))
-            tDoc.DocServerPath = TORTERIO.PropertyService.Get("RKVView.Documents.DocServerPath", "L:\RKVView_Dokumente")
-            tDoc.DocServerVerifyPath = TORTERIO.PropertyService.Get("RKVView.Documents.DocServerVerifyPath", "L:\RKVView_Dokumente\Verify")
-            tDoc.DocServerTimeOut = TORTERIO.PropertyService.Get("RKVView.Documents.Timeout", 120)
-            tDoc.DocServerUse = TORTERIO.PropertyService.Get("RKVView.Documents.UseDocServer", True)
+            Dim tDoc As New ISH.BLL.LROOE.FDoc(m_ds, m_PluingManager, m_CatID, m_WID, LoadRechnung.Row("autoid"), m_secPolicy.AllowWrite, ISH.PropertyService.Get("RKVView.Rechnungsverwaltung.DokumentenUpload", "d: \Temp"))
+            tDoc.DocServerPath = ISH.PropertyService.Get("RKVView.Documents.DocServerPath", "L:\RKVView_Dokumente")
+            tDoc.DocServerVerifyPath = ISH.PropertyService.Get("RKVView.Documents.DocServerVerifyPath", "L:\RKVView_Dokumente\Verify")
+            tDoc.DocServerTimeOut = ISH.PropertyService.Get("RKVView.Documents.Timeout", 120)
+            tDoc.DocServerUse = ISH.PropertyService.Get("RKVView.Documents.UseDocServer", True)
 
             ' The write right is also passed to FDoc. Without it, the add link and the remove
             ' column are hidden.
@@ -1014,7 +1014,7 @@ Partial Public Class MainFunctionsViewModel
 
             Next
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler beim Durchsuchen der Verzeichnisse", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler beim Durchsuchen der Verzeichnisse", ex)
         End Try
     End Sub
     Private Sub OrdnerDurchsuchen(dir1 As DirectoryInfo)
@@ -1045,7 +1045,7 @@ Partial Public Class MainFunctionsViewModel
             Next
 
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(MainFunctionsViewModel), " Fehler beim Auslesen oder Öffnen der Programme " + ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(MainFunctionsViewModel), " Fehler beim Auslesen oder Öffnen der Programme " + ex.Message, ex)
         End Try
     End Sub
 
@@ -1061,7 +1061,7 @@ Partial Public Class MainFunctionsViewModel
     Private Sub OnPersonauswahl(param As Object)
 
         ' The selector takes and returns clerks as ';'-separated text.
-        Dim selector As New TORTERIO.BLL.Persons.PersonSelector(m_pnr & ";", 1, m_ds, 1, 0, 2, Nothing)
+        Dim selector As New ISH.BLL.Persons.PersonSelector(m_pnr & ";", 1, m_ds, 1, 0, 2, Nothing)
         If selector.ShowSelector(Nothing) = System.Windows.Forms.DialogResult.OK Then
             ' Every ';' is removed before the value is stored.
             LoadRechnung("Sachbearbeiter") = selector.PNRs.Replace(";", "")
@@ -1139,7 +1139,7 @@ Partial Public Class MainFunctionsViewModel
 
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctions), "Fehler OnAbschliessen", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctions), "Fehler OnAbschliessen", ex)
         End Try
     End Sub
 
@@ -1162,7 +1162,7 @@ Partial Public Class MainFunctionsViewModel
             End If
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctions), "Fehler OnCanAbschliessen", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctions), "Fehler OnCanAbschliessen", ex)
 
         End Try
     End Function
@@ -1192,7 +1192,7 @@ Partial Public Class MainFunctionsViewModel
             End If
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler beim Löschen", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler beim Löschen", ex)
         End Try
     End Sub
     Private Function OnCanDeleteZusatzInfo(param As Object) As Boolean
@@ -1216,7 +1216,7 @@ Partial Public Class MainFunctionsViewModel
         Try
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
         End Try
     End Sub
     Private Function OnCanNewProjektNrCommand(param As Object) As Boolean
@@ -1270,7 +1270,7 @@ Partial Public Class MainFunctionsViewModel
             End Try
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
         End Try
     End Sub
     Private Function OnCanNewZusatzRow(param As Object) As Boolean
@@ -1298,7 +1298,7 @@ Partial Public Class MainFunctionsViewModel
             dlg.ShowDialog()
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
         End Try
     End Sub
     Private Function OnCanEditZusatzDefault(param As Object) As Boolean
@@ -1327,7 +1327,7 @@ Partial Public Class MainFunctionsViewModel
             End If
 
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(MainFunctionsViewModel), "Fehler beim PropertyChanged" + vbNewLine + ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(MainFunctionsViewModel), "Fehler beim PropertyChanged" + vbNewLine + ex.Message, ex)
         End Try
     End Sub
 
@@ -1442,7 +1442,7 @@ Partial Public Class MainFunctionsViewModel
             End If
             Return True
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(MainFunctionsViewModel), "Fehler bei der Validierung der Daten " + vbNewLine + ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(MainFunctionsViewModel), "Fehler bei der Validierung der Daten " + vbNewLine + ex.Message, ex)
         End Try
         Return False
     End Function
@@ -1461,7 +1461,7 @@ Partial Public Class MainFunctionsViewModel
             tRow(SpaltennameDisplay) = ""
             dt.Rows.InsertAt(tRow, 0)
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler beim Hinzufügen der Leerzeile", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler beim Hinzufügen der Leerzeile", ex)
         End Try
 
     End Sub
@@ -1511,7 +1511,7 @@ Partial Public Class MainFunctionsViewModel
                 Return
             End If
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(MainFunctions), "Fehler beim Standard Zusatzinfos anlegen!", ex)
+            ISH.LogHandler.LogError(GetType(MainFunctions), "Fehler beim Standard Zusatzinfos anlegen!", ex)
         End Try
     End Sub
 

@@ -1,9 +1,9 @@
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Controls.Primitives
-Imports TORTERIO
-Imports TORTERIO.PlugInLib
-Imports TORTERIOPlugIn
+Imports ISH
+Imports ISH.PlugInLib
+Imports ISHPlugIn
 Imports Secure.Interface
 
 Public Class RechnungDetail
@@ -11,7 +11,7 @@ Public Class RechnungDetail
     'Positionen erfasst werden können und welches erst zur Eingabe dient
 
 
-    Private m_ds As TORTERIO.XMLStructure.TORTERIODataSource
+    Private m_ds As ISH.XMLStructure.ISHDataSource
     'Das Dataset 
     Private WithEvents m_ViewModel As RechnungMainViewModel
 
@@ -27,7 +27,7 @@ Public Class RechnungDetail
     'Ein Plugin-Manager
     Private m_PluginManager As PlugInManager
 
-    Sub New(ds As TORTERIO.XMLStructure.TORTERIODataSource, Rechnung As DataRowView, status As RechnungList.ModeEnumRechnung,
+    Sub New(ds As ISH.XMLStructure.ISHDataSource, Rechnung As DataRowView, status As RechnungList.ModeEnumRechnung,
             secPol As ISecurityPolicy, pluginmanager As PlugInManager, twin As Window)
         ' Dieser Aufruf ist für den Designer erforderlich.
         Try
@@ -37,7 +37,7 @@ Public Class RechnungDetail
             m_ds = ds
             m_Status = status
             m_secPolicy = secPol
-            m_secPolicyCopyRechnung = DRARALIOSecurityProvider.GetInheritedSecPolicy("RechnungsverwaltungCopyRechnung")
+            m_secPolicyCopyRechnung = LROOESecurityProvider.GetInheritedSecPolicy("RechnungsverwaltungCopyRechnung")
             m_PluginManager = pluginmanager
 
 

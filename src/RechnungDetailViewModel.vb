@@ -1,12 +1,12 @@
 #Region "Imports"
 Imports System.ComponentModel
 Imports System.Windows
-Imports TORTERIO
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.XMLStructure
 Imports Rechnungsverwaltung.Core.DBLayer
-Imports TORTERIO.BLL
+Imports ISH.BLL
 Imports System.Windows.Threading
-Imports TORTERIO.PlugInLib
+Imports ISH.PlugInLib
 Imports Secure.Interface
 Imports Rechnungsverwaltung.Core.Interfaces
 Imports System.Windows.Forms
@@ -18,7 +18,7 @@ Partial Public Class RechnungDetailViewModel
     Inherits RechnungMainViewModel
 
 #Region "Variablen"
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
     Private m_Status As RechnungList.ModeEnumRechnung
     Private m_selectProjektNR As DataView
     Private m_selectedProjektNR As DataRowView
@@ -62,7 +62,7 @@ Partial Public Class RechnungDetailViewModel
     Private m_CatID As Integer = 2060
     Private m_WID As Integer = 10
     Private m_PluingManager As PlugInManager
-    Private m_SecPolicyZusatzinfoDefault As TORTERIOPlugIn.DRARALIOSecurityPolicy
+    Private m_SecPolicyZusatzinfoDefault As ISHPlugIn.LROOESecurityPolicy
     Public Const ProvidedNameRechnungsverwaltungAddDefaultInformation As String = "Rechnungsverwaltung_AddDefaultInformation"
     Private m_PosSumText As String = "Summe Pos.:"
     Private m_twin As Window
@@ -417,7 +417,7 @@ Partial Public Class RechnungDetailViewModel
     ''' <summary>
     ''' Constructor
     ''' </summary>
-    Public Sub New(ByVal ds As TORTERIODataSource, ByVal Rechnung As DataRowView, ByVal status As RechnungList.ModeEnumRechnung, ByVal secPolicy As ISecurityPolicy, ByVal pluingmanager As PlugInManager, ByVal twin As Window)
+    Public Sub New(ByVal ds As ISHDataSource, ByVal Rechnung As DataRowView, ByVal status As RechnungList.ModeEnumRechnung, ByVal secPolicy As ISecurityPolicy, ByVal pluingmanager As PlugInManager, ByVal twin As Window)
 
         m_CommandCancel = New Prism.Commands.DelegateCommand(Of Object)(AddressOf OnCancel)
         m_CommandAbschliessen = New Prism.Commands.DelegateCommand(Of Object)(AddressOf OnAbschliessen, AddressOf OnCanAbschliessen)
@@ -447,11 +447,11 @@ Partial Public Class RechnungDetailViewModel
 
         ' Policy for editing default notes. Its GroupLevel and AllowWrite gate the default-note
         ' reset, the type lock and the default editor.
-        m_SecPolicyZusatzinfoDefault = TORTERIOPlugIn.DRARALIOSecurityProvider.GetInheritedSecPolicy(ProvidedNameRechnungsverwaltungAddDefaultInformation)
+        m_SecPolicyZusatzinfoDefault = ISHPlugIn.LROOESecurityProvider.GetInheritedSecPolicy(ProvidedNameRechnungsverwaltungAddDefaultInformation)
         ' Registers m_CatID and m_WID with FMDocuments each time the screen opens. The same IDs
         ' key the document form in OnRechnungAnzeigen.
-        TORTERIO.BLL.FMDocuments.CreateCategory(m_ds, CType(m_CatID, String), "Rechnungsverwaltung", "RECHNUNGSVERWALTUNG", "Rechnungsverwaltung")
-        TORTERIO.BLL.FMDocuments.CreateWord(m_ds, m_CatID, m_WID, "RECHNUNGSVERWALTUNG")
+        ISH.BLL.FMDocuments.CreateCategory(m_ds, CType(m_CatID, String), "Rechnungsverwaltung", "RECHNUNGSVERWALTUNG", "Rechnungsverwaltung")
+        ISH.BLL.FMDocuments.CreateWord(m_ds, m_CatID, m_WID, "RECHNUNGSVERWALTUNG")
 
         LoadProjektnr()
         LoadFirmen()
@@ -528,9 +528,9 @@ Partial Public Class RechnungDetailViewModel
             Dim FirmenDatatable As New DataTable
             ' Only new and edit modes load companies. Any other status leaves an empty list.
             If m_Status = RechnungList.ModeEnumRechnung.Neu Then
-                FirmenDatatable = TORTERIO.BLL.FMFirmen.GetAlleFirmen(m_ds, True, True)
+                FirmenDatatable = ISH.BLL.FMFirmen.GetAlleFirmen(m_ds, True, True)
             ElseIf m_Status = RechnungList.ModeEnumRechnung.Bearbeiten Then
-                FirmenDatatable = TORTERIO.BLL.FMFirmen.GetAlleFirmen(m_ds, False, True)
+                FirmenDatatable = ISH.BLL.FMFirmen.GetAlleFirmen(m_ds, False, True)
             End If
 
             SelectFirmen = FirmenDatatable.DefaultView
@@ -761,7 +761,7 @@ Partial Public Class RechnungDetailViewModel
     End Sub
     Private Sub LoadAuftrag()
         Try
-            Dim AuftragDatatable As DataTable = TORTERIO.BLL.FMAuftragsverwaltung.GetAuftragAndPositionsForSelection(m_ds)
+            Dim AuftragDatatable As DataTable = ISH.BLL.FMAuftragsverwaltung.GetAuftragAndPositionsForSelection(m_ds)
             SelectAuftrag = AuftragDatatable.DefaultView
         Catch ex As Exception
             LogHandler.LogError(GetType(RechnungDetailViewModel), "Fehler", ex)
@@ -942,7 +942,7 @@ Partial Public Class RechnungDetailViewModel
     ''' </summary>
     Private Sub SelectDefaultRechnugsTyp()
         Try
-            Dim DefaultRechnungstype = TORTERIO.PropertyService.Get(Of String)("RKVView.Rechnungsverwaltung.DefaultRechnungsTyp", "")
+            Dim DefaultRechnungstype = ISH.PropertyService.Get(Of String)("RKVView.Rechnungsverwaltung.DefaultRechnungsTyp", "")
             If DefaultRechnungstype = "" Then Return
 
             For Each rtyp In SelectRechnungstypen
@@ -1109,11 +1109,11 @@ Partial Public Class RechnungDetailViewModel
 
         If Not IsDBNull(LoadRechnung.Row("autoid")) Then
             m_Rechnungsnr = LoadRechnung.Row("RechnungsNr")
-            Dim frm As New DRARALIO.FDoc(m_ds, m_PluingManager, m_CatID, m_WID, LoadRechnung.Row("autoid"), IsAlllowedToWrite(), TORTERIO.PropertyService.Get(Of String)("RKVView.Rechnungsverwaltung.DokumentenUpload", "d: \Temp"))
-            frm.DocServerPath = TORTERIO.PropertyService.Get(Of String)("RKVView.Documents.DocServerPath", "L:\RKVView_Dokumente")
-            frm.DocServerVerifyPath = TORTERIO.PropertyService.Get(Of String)("RKVView.Documents.DocServerVerifyPath", "L:\RKVView_Dokumente\Verify")
-            frm.DocServerTimeOut = TORTERIO.PropertyService.Get(Of Integer)("RKVView.Documents.Timeout", 120)
-            frm.DocServerUse = TORTERIO.PropertyService.Get(Of Boolean)("RKVView.Documents.UseDocServer", True)
+            Dim frm As New LROOE.FDoc(m_ds, m_PluingManager, m_CatID, m_WID, LoadRechnung.Row("autoid"), IsAlllowedToWrite(), ISH.PropertyService.Get(Of String)("RKVView.Rechnungsverwaltung.DokumentenUpload", "d: \Temp"))
+            frm.DocServerPath = ISH.PropertyService.Get(Of String)("RKVView.Documents.DocServerPath", "L:\RKVView_Dokumente")
+            frm.DocServerVerifyPath = ISH.PropertyService.Get(Of String)("RKVView.Documents.DocServerVerifyPath", "L:\RKVView_Dokumente\Verify")
+            frm.DocServerTimeOut = ISH.PropertyService.Get(Of Integer)("RKVView.Documents.Timeout", 120)
+            frm.DocServerUse = ISH.PropertyService.Get(Of Boolean)("RKVView.Documents.UseDocServer", True)
             frm.ShowAddLink = IsAlllowedToWrite()
             frm.ShowEntfernenColumn = IsAlllowedToWrite()
             frm.ShowDialog()
@@ -1543,7 +1543,7 @@ Partial Public Class RechnungDetailViewModel
             dtSpalten.AddNeueSpalte("colAuftragsKurztitel", "Auftragstitel", "kurztitel", 200, DataGridViewAutoSizeColumnMode.Fill)
             dtSpalten.AddNeueSpalte("colAuftragsnrIntern", "Auftragsnummer-Intern", "auftragsnummer", 100, DataGridViewAutoSizeColumnMode.None)
             dtSpalten.AddNeueSpalte("colAuftragsnrintern", "Nummer-Intern", "NummerIntern", 100, DataGridViewAutoSizeColumnMode.None)
-            Dim dt As DataTable = TORTERIO.BLL.FMAuftragsverwaltung.GetAuftragAndPositionsForSelection(m_ds)
+            Dim dt As DataTable = ISH.BLL.FMAuftragsverwaltung.GetAuftragAndPositionsForSelection(m_ds)
             Dim frm As New FAuswahl(m_ds, "Auswahl Auftrag", My.Resources.PlugInIcon, "Auftragsauswahl", dt, dtSpalten, "id")
             frm.ShowButtonZuweisungEntfernen = True
             frm.StartPosition = FormStartPosition.CenterParent
@@ -1601,7 +1601,7 @@ Partial Public Class RechnungDetailViewModel
                 dtSpalten.AddNeueSpalte("colAuftragsnrintern", "Nummer-Intern", "NummerIntern", 100, DataGridViewAutoSizeColumnMode.None)
                 dtSpalten.AddNeueSpalte("colPositionsID", "PosID", "parentID", 50, DataGridViewAutoSizeColumnMode.None)
 
-                Dim dt As DataTable = TORTERIO.BLL.FMAuftragsverwaltung.GetAuftragAndPositionsForSelection(m_ds)
+                Dim dt As DataTable = ISH.BLL.FMAuftragsverwaltung.GetAuftragAndPositionsForSelection(m_ds)
                 Dim frm As New FAuswahl(m_ds, "Auswahl Auftrag", My.Resources.PlugInIcon, "Auftragsauswahl", dt, dtSpalten, "ID")
                 frm.StartPosition = FormStartPosition.CenterParent
                 frm.Icon = Icon.FromHandle(My.Resources.PlugInIcon.GetHicon)
@@ -1666,8 +1666,8 @@ Partial Public Class RechnungDetailViewModel
             'test ob param richtiger typ
             Dim tRow As DataRowView = TryCast(param, DataRowView)
             If tRow IsNot Nothing Then
-                TORTERIO.SessionService.Set("RKVView_Plugin_Foreground", "Auftragsverwaltung")
-                TORTERIO.SessionService.Set("Auftrag_SetAuftragEdit", tRow("auftragid").ToString)
+                ISH.SessionService.Set("RKVView_Plugin_Foreground", "Auftragsverwaltung")
+                ISH.SessionService.Set("Auftrag_SetAuftragEdit", tRow("auftragid").ToString)
             End If
         Catch ex As Exception
             LogHandler.LogError(GetType(RechnungDetailViewModel), "Fehler beim anzeigen des Auftrages.", ex)

@@ -3,21 +3,21 @@ Imports System.Windows.Controls
 Imports System.Windows.Controls.Primitives
 Imports System.Windows.Input
 Imports System.Windows.Media
-Imports TORTERIO
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.XMLStructure
 Imports System.Data.SqlClient
 Imports TORTERIO.Wpf.Controls
-Imports TORTERIO.Secure.Interface
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.BLL
-Imports TORTERIO.BLL.DRARALIO
+Imports ISH.Secure.Interface
+Imports ISH.PlugInLib
+Imports ISH.BLL
+Imports ISH.BLL.LROOE
 Imports System.Data.Common
 
 
 Public Class RechnungList
 
-	Private m_ds As TORTERIODataSource
-	Private m_PluginManager As TORTERIO.PlugInLib.PlugInManager
+	Private m_ds As ISHDataSource
+	Private m_PluginManager As ISH.PlugInLib.PlugInManager
 	''' <summary>
 	''' Shared, so each new instance replaces the view model for all instances.
 	''' </summary>
@@ -32,7 +32,7 @@ Public Class RechnungList
 	End Enum
 	Public Shared pSortierungRechnung As String = ""
 	Public Shared pSortierungDirRechnung As System.ComponentModel.ListSortDirection
-	Sub New(ds As TORTERIODataSource, pluginmanager As PlugInManager)
+	Sub New(ds As ISHDataSource, pluginmanager As PlugInManager)
 		InitializeComponent()
 		m_ds = ds
 		m_PluginManager = pluginmanager
@@ -209,7 +209,7 @@ Public Class RechnungList
 
 		Next
 	End Sub
-	Private Sub UpdateReportDataset(sender As Object, e As TORTERIO.BLL.DRARALIO.UpdateReportDataSetEventArgs)
+	Private Sub UpdateReportDataset(sender As Object, e As ISH.BLL.LROOE.UpdateReportDataSetEventArgs)
 		Try
 			If e.ReportName = "VELDATEC_BK" Then
 				If e.DataSetName = "RV_Zuw" Then
@@ -440,7 +440,7 @@ Public Class RechnungList
 									' A reading that starts after the tenant's end date sets the
 									' flag for the whole dataset. Mietername is then cleared and
 									' the base cost dropped further down.
-									If rw0("zeitvon") > TORTERIO.BLL.FMCommon.FromX14Date(rw("mieterto")) Then
+									If rw0("zeitvon") > ISH.BLL.FMCommon.FromX14Date(rw("mieterto")) Then
 										mieter_Out = True
 									End If
 									rwZaehlerAvon("Unterscheidung") = "Zaehler"
@@ -568,7 +568,7 @@ where MIETER_ID = @MieterId"
 				End If
 			End If
 		Catch ex As Exception
-			TORTERIO.LogHandler.ShowError(GetType(RechnungList), " " & vbNewLine & ex.Message, ex)
+			ISH.LogHandler.ShowError(GetType(RechnungList), " " & vbNewLine & ex.Message, ex)
 		End Try
 	End Sub
 	Private Sub dgRechnungsliste_Sortierung(sender As Object, e As DataGridSortingEventArgs) Handles dgRechnungsliste.Sorting
@@ -576,22 +576,22 @@ where MIETER_ID = @MieterId"
 			' A new sort column stores its current direction, or Ascending if it has none. The
 			' same column again stores the opposite of its direction before this click.
 			' SortDirection 0 is Ascending.
-			If TORTERIO.SessionService.Get("Rechnungsfilter") <> e.Column.SortMemberPath Then
+			If ISH.SessionService.Get("Rechnungsfilter") <> e.Column.SortMemberPath Then
 				If Not e.Column.SortDirection.HasValue Then
-					TORTERIO.SessionService.Set("RechnungsfilterDir", System.ComponentModel.ListSortDirection.Ascending)
+					ISH.SessionService.Set("RechnungsfilterDir", System.ComponentModel.ListSortDirection.Ascending)
 				Else
-					TORTERIO.SessionService.Set("RechnungsfilterDir", e.Column.SortDirection.Value)
+					ISH.SessionService.Set("RechnungsfilterDir", e.Column.SortDirection.Value)
 				End If
 
 			Else
 				If e.Column.SortDirection = 0 Then
-					TORTERIO.SessionService.Set("RechnungsfilterDir", System.ComponentModel.ListSortDirection.Descending)
+					ISH.SessionService.Set("RechnungsfilterDir", System.ComponentModel.ListSortDirection.Descending)
 				Else
-					TORTERIO.SessionService.Set("RechnungsfilterDir", System.ComponentModel.ListSortDirection.Ascending)
+					ISH.SessionService.Set("RechnungsfilterDir", System.ComponentModel.ListSortDirection.Ascending)
 				End If
 			End If
 			' Stored after the comparison above, which needs the previous column.
-			TORTERIO.SessionService.Set("Rechnungsfilter", e.Column.SortMemberPath)
+			ISH.SessionService.Set("Rechnungsfilter", e.Column.SortMemberPath)
 		Catch ex As Exception
 			LogHandler.LogError(GetType(RechnungList), "Fehler beim Sortieren", ex)
 		End Try
