@@ -5,7 +5,7 @@ Imports System.Windows.Data
 Imports ISH.XMLStructure
 Imports ISH.PropertyService
 Imports ISH.LogHandler
-Imports ISH.BLL
+Imports TORTERIO.BLL
 Imports ISH.PlugInLib
 Imports RKVView.Shared.Evsavik
 Imports Secure.Interface

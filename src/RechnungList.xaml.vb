@@ -7,7 +7,7 @@ Imports ISH
 Imports ISH.XMLStructure
 Imports System.Data.SqlClient
 Imports TORTERIO.Wpf.Controls
-Imports ISH.Secure.Interface
+Imports TORTERIO.Secure.Interface
 Imports ISH.PlugInLib
 Imports ISH.BLL
 Imports ISH.BLL.LROOE
