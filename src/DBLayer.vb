@@ -244,7 +244,7 @@ Public Class DBLayer
     Public Shared Function DeleteRechnungsInfoByID(ByVal ds As ISHDataSource, ByVal tInfo As DataRow) As Boolean
         Try
             Dim sqlstring As String
-            sqlstring = "delete from t_rv_rechnungen where autoID=" & tInfo("autoID", DataRowVersion.Original)
+            sqlstring = "delete from T_RV_ZUSATZINFO where ID=" & tInfo("ID", DataRowVersion.Original)
             ds.ExcecuteNonQuery(sqlstring)
             Return True
         Catch ex As Exception
@@ -336,7 +336,7 @@ Public Class DBLayer
                             Case DataRowState.Deleted
                                 ' Deleted position rows are removed by their original autoid from
                                 ' T_RV_RECHNUNGEN, which is where positions are stored.
-                                DBLayer.DeleteRechnungsInfoByID(ds, row)
+                                DBLayer.DeleteRechnungsPositionByRechnungsAutoid(ds, row("autoid", DataRowVersion.Original))
 
                         End Select
                     End If
@@ -1009,8 +1009,8 @@ Public Class DBLayer
     End Function
 
     ''' <summary>
-    ''' value is stored as text. GetRechnungenByFilter derives its Quittiert column as 0 for null or
-    ''' '' and 1 for anything else.
+    ''' value is stored as text, and Nothing as NULL. GetRechnungenByFilter derives its Quittiert
+    ''' column as 0 for null or '' and 1 for anything else.
     ''' </summary>
     Public Shared Sub SetISQuittiert(ByVal ds As ISHDataSource, ByVal autoid As String, ByVal value As String)
 
@@ -1020,7 +1020,7 @@ Public Class DBLayer
         ' edit.
         Dim idList As String = ToIdList(autoid)
         sqlstring = "Update T_RV_RECHNUNGEN" & vbNewLine
-        sqlstring += "set IsQuittiert = '" & Replace(value, "'", "''") & "'" & vbNewLine
+        sqlstring += "set IsQuittiert = " & If(value Is Nothing, "NULL", "'" & Replace(value, "'", "''") & "'") & vbNewLine
         sqlstring += ", CHDAT = GETDATE()"
         sqlstring += ", CHUID = " & ISHPlugIn.LROOESecurityProvider.CurrentUser.ID & vbNewLine
         sqlstring += "where AutoID in (" & idList & ") or ParentID in (" & idList & ")"

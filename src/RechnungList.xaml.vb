@@ -91,11 +91,11 @@ Public Class RechnungList
 		Try
 			If MsgBox("Wollen Sie die Rechnung(en) quittieren?", MsgBoxStyle.Information Or MsgBoxStyle.YesNo, "Rechnungsverwaltung") = vbYes Then
 				Dim DataRowView As IList = dgRechnungsliste.SelectedItems
-				' Only rows not yet acknowledged are collected as a quoted list like '12','15'. If
-				' none qualifies, an empty string is still passed on.
+				' Only rows not yet acknowledged are collected as a list like 12,15. If none
+				' qualifies, an empty string is still passed on.
 				For Each rv As DataRowView In DataRowView
 					If IsDBNull(rv("IsQuittiert")) Then
-						ids &= "'" & rv("AutoID") & "',"
+						ids &= rv("AutoID") & ","
 					End If
 				Next
 				ids = ids.TrimEnd(","c)
@@ -113,14 +113,14 @@ Public Class RechnungList
 			If MsgBox("Wollen Sie die Quittierung aufheben?", MsgBoxStyle.Information Or MsgBoxStyle.YesNo, "Rechnungsverwaltung") = vbYes Then
 				Dim DataRowView As IList = dgRechnungsliste.SelectedItems
 				For Each rv As DataRowView In DataRowView
-					' Only rows whose flag is true are collected. The text "Null" is passed in
-					' place of 1.
+					' Only rows whose flag is true are collected. Nothing is passed in place of 1,
+					' which sets the flag to NULL.
 					If Not IsDBNull(rv("IsQuittiert")) AndAlso CBool(rv("IsQuittiert")) Then
-						ids &= "'" & rv("AutoID") & "',"
+						ids &= rv("AutoID") & ","
 					End If
 				Next
 				ids = ids.TrimEnd(","c)
-				DBLayer.SetISQuittiert(m_ds, ids, "Null")
+				DBLayer.SetISQuittiert(m_ds, ids, Nothing)
 				m_viewModel.LoadFilteredList()
 			End If
 		Catch ex As Exception

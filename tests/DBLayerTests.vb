@@ -291,4 +291,57 @@ Public Class DBLayerTests
         Assert.True(DBLayer.DeleteSatzartByAutoID(ds, CInt(satzart("AutoID"))))
         Assert.Equal(0, DBLayer.GetAlleSatzarten(ds).Rows.Count)
     End Sub
+
+    Private Shared Function Quittiert(ds As ISHDataSource) As Dictionary(Of Integer, Object)
+        Return ds.RunQuery("select AutoID, IsQuittiert from T_RV_RECHNUNGEN").Rows.Cast(Of DataRow).ToDictionary(Function(r) CInt(r("AutoID")), Function(r) r("IsQuittiert"))
+    End Function
+
+    <Fact>
+    Public Sub QuittierenUndAufhebenMitPositionen()
+        Dim ds = Db.Fresh()
+        Dim a = Db.Rechnung(ds)
+        Dim posA = Db.Rechnung(ds, "IsPos", 1, "ParentID", a)
+        Dim b = Db.Rechnung(ds)
+        Dim c = Db.Rechnung(ds)
+
+        ' The list as MenuItemQuittieren builds it.
+        DBLayer.SetISQuittiert(ds, a & "," & b, 1)
+        Dim q = Quittiert(ds)
+        Assert.True(CBool(q(a)) AndAlso CBool(q(posA)) AndAlso CBool(q(b)))
+        Assert.True(IsDBNull(q(c)))
+        Assert.Equal({a, b}, Filter(ds, quittiert:=1))
+
+        ' As MenuItemQuittierenAufheben passes it.
+        DBLayer.SetISQuittiert(ds, b.ToString, Nothing)
+        q = Quittiert(ds)
+        Assert.True(IsDBNull(q(b)))
+        Assert.True(CBool(q(a)))
+        Assert.Equal({b, c}, Filter(ds, quittiert:=2))
+
+        DBLayer.SetISQuittiert(ds, a.ToString, Nothing)
+        Assert.True(IsDBNull(Quittiert(ds)(posA)))
+    End Sub
+
+    <Fact>
+    Public Sub GeloeschteZusatzinfoUndPositionVerschwinden()
+        Dim ds = Db.Fresh()
+        Dim kopf = Db.Rechnung(ds)
+        Dim pos = Db.Rechnung(ds, "IsPos", 1, "ParentID", kopf)
+        Db.Insert(ds, "T_RV_ZUSATZINFO", "RechnungsID", kopf, "Info", "Abnahme")
+        Db.Insert(ds, "T_RV_ZUSATZINFO", "RechnungsID", kopf, "Info", "Prüfung")
+
+        ' Info row 1 has the same number as the head invoice: only the info row may go.
+        Dim infos = DBLayer.GetRechnungZusatzinfo(ds, kopf)
+        infos.Select("Info='Abnahme'")(0).Delete()
+        Assert.True(DBLayer.InsertUpdateRechnungZusatzInfo(ds, infos, KopfZeile(kopf)))
+        Assert.Equal({"Prüfung"}, DBLayer.GetRechnungZusatzinfo(ds, kopf).Rows.Cast(Of DataRow).Select(Function(r) r("Info").ToString))
+        Assert.Equal(2, ds.RunQuery("select * from T_RV_RECHNUNGEN").Rows.Count)
+
+        Dim positionen = DBLayer.GetPositionenByRechnungsID(ds, kopf)
+        positionen.Rows(0).Delete()
+        Assert.True(DBLayer.InsertUpdateRechnungPosition(ds, positionen, KopfZeile(kopf), False))
+        Assert.Equal(0, DBLayer.GetPositionenByRechnungsID(ds, kopf).Rows.Count)
+        Assert.Equal({kopf}, ds.RunQuery("select AutoID from T_RV_RECHNUNGEN").Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))))
+        Assert.Equal(1, DBLayer.GetRechnungZusatzinfo(ds, kopf).Rows.Count)
+    End Sub
 End Class
