@@ -42,7 +42,7 @@ Public Class dZusatzInfoDefaultConfig
             cmbRechnungsType.SelectedValue = selectedRechnungsType
             LoadDefaultInfo()
         Catch ex As Exception
-            LogHandler.ShowError(GetType(MainFunctionsViewModel), "Fehler beim Laden!", ex)
+            LogHandler.ShowError(GetType(dZusatzInfoDefaultConfig), "Fehler beim Laden!", ex)
         End Try
     End Sub
 
@@ -93,7 +93,7 @@ Public Class dZusatzInfoDefaultConfig
                 End If
             End If
         Catch ex As Exception
-            LogHandler.ShowError(GetType(MainFunctionsViewModel), "Fehler beim Löschen!", ex)
+            LogHandler.ShowError(GetType(dZusatzInfoDefaultConfig), "Fehler beim Löschen!", ex)
         End Try
     End Sub
 
@@ -105,7 +105,7 @@ Public Class dZusatzInfoDefaultConfig
         Try
             m_ZusatzinfoDefault.Rows.Add(m_ZusatzinfoDefault.NewRow)
         Catch ex As Exception
-            LogHandler.ShowError(GetType(MainFunctionsViewModel), "Fehler beim Hinzufügen!", ex)
+            LogHandler.ShowError(GetType(dZusatzInfoDefaultConfig), "Fehler beim Hinzufügen!", ex)
         End Try
     End Sub
 
@@ -149,7 +149,7 @@ Public Class dZusatzInfoDefaultConfig
                 MsgBox($"Bitte füllen Sie die Spalte Information aus.{vbNewLine}Keine Speicherung möglich!", MsgBoxStyle.Information, "Rechnungsverwaltung")
             End If
         Catch ex As Exception
-            LogHandler.ShowError(GetType(MainFunctionsViewModel), "Fehler beim Speichern!", ex)
+            LogHandler.ShowError(GetType(dZusatzInfoDefaultConfig), "Fehler beim Speichern!", ex)
         End Try
 
         Return result

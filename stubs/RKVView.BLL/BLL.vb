@@ -31,11 +31,11 @@ Namespace ISH.BLL
         End Function
 
         Public Shared Sub AddTextboxColumnToDG(dg As DataGridView, name As String, header As String, dataPropertyName As String,
-                                               minimumWidth As Integer, width As Integer, autoSizeMode As DataGridViewAutoSizeColumnsMode,
+                                               fillWeight As Integer, width As Integer, autoSizeMode As DataGridViewAutoSizeColumnsMode,
                                                [readOnly] As Boolean, visible As Boolean, format As String,
                                                alignment As DataGridViewContentAlignment, cellStyle As DataGridViewCellStyle)
             Dim col As New DataGridViewTextBoxColumn With {.Name = name, .HeaderText = header, .DataPropertyName = dataPropertyName,
-                .MinimumWidth = minimumWidth, .Width = width, .AutoSizeMode = CType(CInt(autoSizeMode), DataGridViewAutoSizeColumnMode),
+                .FillWeight = fillWeight, .Width = width, .AutoSizeMode = CType(CInt(autoSizeMode), DataGridViewAutoSizeColumnMode),
                 .ReadOnly = [readOnly], .Visible = visible}
             If cellStyle IsNot Nothing Then col.DefaultCellStyle = cellStyle
             col.DefaultCellStyle.Format = format
