@@ -11,6 +11,8 @@ Public Module Program
     <STAThread>
     Public Sub Main()
         Application.EnableVisualStyles()
+        ' The Excel stand-in must be loaded for CreateObject("Excel.Application") to find it.
+        GC.KeepAlive(GetType(Excel.Application))
         Dim ds As New ISHDataSource()
         Dim main As New Form With {.Text = "Rechnungsverwaltung", .Width = 1200, .Height = 800}
         main.Controls.Add(New ElementHost With {.Dock = DockStyle.Fill, .Child = New RechnungList(ds, PlugInManager.Instance)})
