@@ -15,7 +15,7 @@ create table T_RV_RECHNUNGEN (
     RechnungsEingangsdatum datetime,
     Auftragsnr varchar(255),
     SatzartID varchar(20),
-    Vorbuchnr varchar(50),
+    VorbuchNr varchar(50),
     VorbuchNrJahr varchar(10),
     Kreditoren varchar(100),
     FirmenID int,
