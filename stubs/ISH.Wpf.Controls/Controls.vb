@@ -19,6 +19,10 @@ Namespace ISH.Wpf.Controls
 
     Public Class DataGrid
         Inherits System.Windows.Controls.DataGrid
+
+        Protected Overrides Function GetContainerForItemOverride() As DependencyObject
+            Return New DataGridRow
+        End Function
     End Class
 
     Public Class DataGridRow
