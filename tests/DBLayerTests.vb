@@ -10,6 +10,11 @@ Public Class DBLayerTests
         Return Db.Ids(DBLayer.GetRechnungenByFilter(ds, jahr, typ, offen, geschlossen, alle, liegid, typText, satzart, firmaIntern, sofort, firmenID, quittiert, vorbuchNr))
     End Function
 
+    ''' <summary>The whole list, as it opens with "Alle".</summary>
+    Private Shared Function Liste(ds As ISHDataSource) As DataView
+        Return DBLayer.GetRechnungenByFilter(ds, "Alle", EnumRechnungstyp.Baurechnung, False, False, True, "", "", 0, "", "", -1, -1, "")
+    End Function
+
     Private Shared Function Row(view As DataView, autoId As Integer) As DataRowView
         Return view.Cast(Of DataRowView).Single(Function(r) CInt(r("AutoID")) = autoId)
     End Function
@@ -43,7 +48,7 @@ Public Class DBLayerTests
         Assert.Equal({a}, Filter(ds, liegid:="100001"))
         Assert.Equal({a}, Filter(ds, vorbuchNr:="2400"))
         Assert.Equal({b}, Filter(ds, vorbuchNr:="25"))
-        Dim view = DBLayer.GetRechnungenByFilter(ds, "Alle", EnumRechnungstyp.Baurechnung, False, False, True, "", "", 0, "", "", -1, -1, "")
+        Dim view = Liste(ds)
         Assert.Equal("Amtshaus (100001)", Row(view, a)("Liegenschaft"))
     End Sub
 
@@ -76,7 +81,7 @@ Public Class DBLayerTests
         Assert.Equal({a}, Filter(ds, quittiert:=1))
         Assert.Equal({b, c}, Filter(ds, quittiert:=2))
 
-        Dim view = DBLayer.GetRechnungenByFilter(ds, "Alle", EnumRechnungstyp.Baurechnung, False, False, True, "", "", 0, "", "", -1, -1, "")
+        Dim view = Liste(ds)
         Assert.Equal("Bau GmbH", Row(view, a)("FirmennameAnzeige"))
         Assert.Equal("Alt AG (inaktiv) ", Row(view, b)("FirmennameAnzeige"))
         Assert.Equal("Manuell KG", Row(view, c)("FirmennameAnzeige"))
@@ -98,7 +103,7 @@ Public Class DBLayerTests
         Db.Insert(ds, "ATV_POS_RECHNUNG", "PosID", 2, "RechnungsID", posA)
         Db.Insert(ds, "ATV_POS_RECHNUNG", "PosID", 2, "RechnungsID", posB)
 
-        Dim view = DBLayer.GetRechnungenByFilter(ds, "Alle", EnumRechnungstyp.Baurechnung, False, False, True, "", "", 0, "", "", -1, -1, "")
+        Dim view = Liste(ds)
         Assert.Equal("A1, B2", Row(view, a)("auftragsnrtxt"))
         Assert.Equal("B2", Row(view, b)("auftragsnrtxt"))
         Assert.True(IsDBNull(Row(view, c)("auftragsnrtxt")))

@@ -19,7 +19,7 @@ Namespace Excel
         End Property
 
         ''' <summary>The sheets of the first workbook.</summary>
-        Public ReadOnly Property Worksheets(Optional index As Object = Nothing) As Object
+        Public ReadOnly Property Worksheets(index As Integer) As Worksheet
             Get
                 Return m_Workbooks(1).Worksheets(index)
             End Get
@@ -47,10 +47,9 @@ Namespace Excel
     Public Class Workbook
         Private ReadOnly m_Sheets As New List(Of Worksheet) From {New Worksheet}
 
-        Public ReadOnly Property Worksheets(Optional index As Object = Nothing) As Object
+        Public ReadOnly Property Worksheets(index As Integer) As Worksheet
             Get
-                If index Is Nothing Then Return m_Sheets
-                Return m_Sheets(CInt(index) - 1)
+                Return m_Sheets(index - 1)
             End Get
         End Property
 
