@@ -389,9 +389,9 @@ Public Class RechnungsListViewModel
         m_secPolicyBereich = ISHPlugIn.LROOESecurityProvider.GetInheritedSecPolicy("RechnungsverwaltungBereicheVerwalten")
         m_ReloadListCommand = New Microsoft.Practices.Prism.Commands.DelegateCommand(Of Object)(AddressOf OnReloadList)
 
-        ' LoadFilterVorbuchnrJahr preselects the current year, which runs the first query. The
-        ' filter lists loaded after it still have no selection at that point, so the query uses
-        ' the defaults.
+        ' LoadFilterVorbuchnrJahr preselects the current year, or loads all years where there is
+        ' none; either runs the first query. The filter lists loaded after it still have no
+        ' selection at that point, so the query uses the defaults.
         Me.LoadFilterRechnung()
         Me.LoadFilterVorbuchnrJahr()
         Me.LoadFilterLiegenschaft()
@@ -435,8 +435,8 @@ Public Class RechnungsListViewModel
 
     ''' <summary>
     ''' Preselects the row matching the current year. If several rows match, the last one wins and
-    ''' each match triggers a reload. If none match, nothing is selected and the constructor loads
-    ''' no list.
+    ''' each match triggers a reload. If none match, nothing is selected and the list loads all
+    ''' years.
     ''' </summary>
     Private Sub LoadFilterVorbuchnrJahr()
         Try
@@ -448,6 +448,7 @@ Public Class RechnungsListViewModel
                     SelectedFilterVorbuchnrJahr = dr
                 End If
             Next
+            If SelectedFilterVorbuchnrJahr Is Nothing Then LoadFilteredList()
 
         Catch ex As Exception
             ISH.LogHandler.ShowError(GetType(RechnungsListViewModel), "Fehler beim Befüllen der Vorbuchnummerfilterbox", ex)
