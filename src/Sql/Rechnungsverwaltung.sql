@@ -56,10 +56,10 @@ create table T_RV_RECHNUNGEN (
 );
 
 create table T_RV_SATZARTEN (
-    AutoID int identity(1,1) primary key,
-    SatzartID varchar(20),
-    SatzartText varchar(255),
-    Buchungsart varchar(10)
+    AUTOID int identity(1,1) primary key,
+    SATZARTID varchar(20),
+    SATZARTTEXT varchar(255),
+    BUCHUNGSART varchar(10)
 );
 
 create table T_RV_RECHNUNGSTYPEN (

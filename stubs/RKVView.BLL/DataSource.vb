@@ -30,6 +30,7 @@ Namespace ISH.XMLStructure
             Using conn As New NpgsqlConnection(m_ConnectionString), cmd As NpgsqlCommand = NewCommand(conn, sql, parameters), adapter As New NpgsqlDataAdapter(cmd)
                 Dim dt As New DataTable
                 adapter.Fill(dt)
+                Spelling.Respell(dt, sql)
                 Return dt
             End Using
         End Function
