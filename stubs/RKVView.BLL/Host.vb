@@ -1,5 +1,6 @@
 ' Stand-ins for the host application's services and controls (namespaces ISH, ISH.PlugInLib,
-' ISHPlugIn, Secure.Interface): plain, they let the plug-in run and do no more.
+' ISHPlugIn, Secure.Interface): plain, they let the plug-in run and do no more; the settings and the
+' session keep real values.
 
 Namespace ISH
     ''' <summary>Writes type, text and exception to standard error.</summary>
@@ -13,14 +14,16 @@ Namespace ISH
         End Sub
     End Class
 
-    ''' <summary>The host's settings: every key answers its default.</summary>
+    ''' <summary>The host's settings: the start program's appSettings value for the key, else the default.</summary>
     Public Class PropertyService
         Public Shared Function [Get](key As String, defaultValue As Object) As Object
-            Return defaultValue
+            Return If(Configuration.ConfigurationManager.AppSettings(key), defaultValue)
         End Function
 
         Public Shared Function [Get](Of T)(key As String, defaultValue As T) As T
-            Return defaultValue
+            Dim value As String = Configuration.ConfigurationManager.AppSettings(key)
+            If value Is Nothing Then Return defaultValue
+            Return CType(Convert.ChangeType(value, GetType(T), Globalization.CultureInfo.InvariantCulture), T)
         End Function
     End Class
 
