@@ -166,13 +166,6 @@ Namespace ISH.BLL
         Public Property AuswahlID As String = ""
 
         Public Property ShowButtonZuweisungEntfernen As Boolean
-            Get
-                Return m_Entfernen.Visible
-            End Get
-            Set(value As Boolean)
-                m_Entfernen.Visible = value
-            End Set
-        End Property
 
         Public Sub New(ds As ISHDataSource, title As String, icon As Bitmap, name As String, dt As DataTable, spalten As dtSpalten, idColumn As String)
             Text = title
@@ -194,6 +187,7 @@ Namespace ISH.BLL
 
         Protected Overrides Sub OnShown(e As EventArgs)
             MyBase.OnShown(e)
+            m_Entfernen.Visible = ShowButtonZuweisungEntfernen
             For Each row As DataGridViewRow In m_Grid.Rows
                 If CType(row.DataBoundItem, DataRowView)(m_IdColumn).ToString = AuswahlID Then m_Grid.CurrentCell = row.Cells(0)
             Next
