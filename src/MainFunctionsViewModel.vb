@@ -887,6 +887,8 @@ Partial Public Class MainFunctionsViewModel
 
             If boolResult = True Then
                 Zustatzinfos.Table.AcceptChanges()
+                ' Reloads the notes, so new ones get the IDs the database gave them.
+                LoadZusatzinfos()
             End If
 
 

@@ -1008,6 +1008,8 @@ Partial Public Class RechnungDetailViewModel
             If returnValue2 Then
 
                 Zustatzinfos.Table.AcceptChanges()
+                ' Reloads the notes, so new ones get the IDs the database gave them.
+                LoadZusatzinfos()
             End If
             returnValue3 = DBLayer.InsertUpdateRechnungPosition(m_ds, RechPos.Table, LoadRechnung, m_Copy)
             If returnValue3 Then
@@ -1249,6 +1251,10 @@ Partial Public Class RechnungDetailViewModel
             If returnValue2 Then
                 Zustatzinfos.Table.AcceptChanges()
             End If
+            ' Set before OnCancel closes the window, so the list's Closing handler reloads.
+            If returnValue = True AndAlso returnValue2 = True Then
+                m_Saved = True
+            End If
             OnCancel(Nothing)
             If returnValue = True AndAlso returnValue2 = True Then
 
@@ -1260,10 +1266,12 @@ Partial Public Class RechnungDetailViewModel
         End Try
     End Sub
     ''' <summary>
-    ''' Same checks as OnCanSave, without touching m_Copy.
+    ''' Same checks as OnCanSave. OnAbschliessen never saves a copy, so m_Copy is cleared as in
+    ''' OnCanSave and the duplicate check does not find the invoice itself.
     ''' </summary>
     Private Function OnCanAbschliessen(ByVal param As Object) As Boolean
         Try
+            m_Copy = False
             If IsAlllowedToWrite() = True Then
                 If param IsNot Nothing Then
                     If ValidateRechnung(m_LoadRechnung) = False Then

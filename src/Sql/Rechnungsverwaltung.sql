@@ -5,7 +5,7 @@ create table T_RV_RECHNUNGEN (
     ParentID int,
     IsPos int,
     Rechnungstyp int,
-    Projektnr varchar(50),
+    ProjektNr varchar(50),
     Bereich varchar(50),
     Bereichtext varchar(255),
     LiegID varchar(20),
