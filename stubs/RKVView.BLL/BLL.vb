@@ -113,12 +113,12 @@ Namespace ISH.BLL
 
         ''' <summary>
         ''' Sets Width and DisplayIndex of each column whose header has stored values, now and again
-        ''' when the grid generates its columns.
+        ''' when the grid generates its columns, each time as last saved.
         ''' </summary>
         Public Shared Sub ApplyListenansicht(ds As ISHDataSource, plugIn As String, liste As String, userId As Integer, dg As System.Windows.Controls.DataGrid)
-            Dim stored As DataTable = ds.RunQuery("select Spalte, Schluessel, Wert" & Ansicht, Parameters(ds, plugIn, liste, userId))
             Dim apply As Action =
                 Sub()
+                    Dim stored As DataTable = ds.RunQuery("select Spalte, Schluessel, Wert" & Ansicht, Parameters(ds, plugIn, liste, userId))
                     ' Widths first, then the positions in ascending order, so that each move keeps the earlier ones.
                     For Each row As DataRow In stored.Rows.Cast(Of DataRow).OrderBy(Function(r) If(r("Schluessel").ToString = "Index", Double.Parse(r("Wert").ToString, CultureInfo.InvariantCulture), -1.0))
                         Dim col As System.Windows.Controls.DataGridColumn = dg.Columns.FirstOrDefault(Function(c) String.Equals(TryCast(c.Header, String), row("Spalte").ToString))

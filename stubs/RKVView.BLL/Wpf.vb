@@ -60,7 +60,16 @@ Namespace ISH.BLL
         Inherits ComboBox
 
         Public Property ValuePath As String
+
+        ''' <summary>The column an editable box shows as its text, as WPF's TextSearch.TextPath.</summary>
         Public Property TextPath As String
+            Get
+                Return TextSearch.GetTextPath(Me)
+            End Get
+            Set(value As String)
+                TextSearch.SetTextPath(Me, value)
+            End Set
+        End Property
         Public Property FilterMode As FilterModes
     End Class
 End Namespace
