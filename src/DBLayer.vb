@@ -95,8 +95,9 @@ Public Class DBLayer
                 updateHandler.PerformInsert()
                 ' The new key is written back into the caller's row so that
                 ' InsertUpdateRechnungPosition and InsertUpdateRechnungZusatzInfo can be called
-                ' afterwards. Both read rechnung.Item("AutoID") as the parent id.
-                tRechnung.Item("autoid") = ISH.BLL.FMCommon.GetMaxAutoIDFromTable(ds, "T_RV_RECHNUNGEN", "autoid")
+                ' afterwards. Both read rechnung.Item("AutoID") as the parent id. It is the highest
+                ' key this user created, so another user's invoice saved meanwhile is not taken.
+                tRechnung.Item("autoid") = ds.GetFirstRow("select max(autoid) from T_RV_RECHNUNGEN where CRUID = @CRUID", New System.Data.Common.DbParameter() {ds.GetNewParameter("CRUID", ISHPlugIn.LROOESecurityProvider.CurrentUser.ID)})(0)
             ElseIf Status = RechnungList.ModeEnumRechnung.Bearbeiten Then
                 updateHandler.AddWhereParameter("AutoiD", tRechnung.Item("AutoID"))
                 updateHandler.PerformUpdate()
@@ -145,7 +146,7 @@ Public Class DBLayer
                                 updateHandler.PerformUpdate()
                             End If
                         Case DataRowState.Deleted
-                            DBLayer.DeleteRechnungsInfoByID(ds, row)
+                            If Not DBLayer.DeleteRechnungsInfoByID(ds, row) Then Return False
                     End Select
                 Next
             End If
@@ -183,7 +184,7 @@ Public Class DBLayer
             Next
             Return True
         Catch ex As Exception
-            MsgBox(ex)
+            MsgBox(ex.Message)
             Return False
         End Try
     End Function
@@ -216,7 +217,7 @@ Public Class DBLayer
                                 updateHandler.PerformUpdate()
                             End If
                         Case DataRowState.Deleted
-                            DBLayer.DeleteRechnungsInfoDefaultByID(ds, row)
+                            If Not DBLayer.DeleteRechnungsInfoDefaultByID(ds, row) Then Return False
                     End Select
                 Next
             End If
@@ -336,7 +337,7 @@ Public Class DBLayer
                             Case DataRowState.Deleted
                                 ' Deleted position rows are removed by their original autoid from
                                 ' T_RV_RECHNUNGEN, which is where positions are stored.
-                                DBLayer.DeleteRechnungsPositionByRechnungsAutoid(ds, row("autoid", DataRowVersion.Original))
+                                If Not DBLayer.DeleteRechnungsPositionByRechnungsAutoid(ds, row("autoid", DataRowVersion.Original)) Then Return False
 
                         End Select
                     End If

@@ -98,6 +98,7 @@ Partial Class FBereichEdit
         Me.dgKontodaten.AllowUserToDeleteRows = False
         Me.dgKontodaten.AllowUserToResizeRows = False
         DataGridViewCellStyle9.BackColor = System.Drawing.Color.Cornsilk
+        Me.dgKontodaten.AlternatingRowsDefaultCellStyle = DataGridViewCellStyle9
         Me.dgKontodaten.BackgroundColor = System.Drawing.Color.White
         Me.dgKontodaten.BorderStyle = System.Windows.Forms.BorderStyle.None
         DataGridViewCellStyle10.Alignment = System.Windows.Forms.DataGridViewContentAlignment.MiddleLeft
@@ -107,6 +108,7 @@ Partial Class FBereichEdit
         DataGridViewCellStyle10.SelectionBackColor = System.Drawing.Color.FromArgb(CType(CType(252, Byte), Integer), CType(CType(185, Byte), Integer), CType(CType(151, Byte), Integer))
         DataGridViewCellStyle10.SelectionForeColor = System.Drawing.SystemColors.ControlText
         DataGridViewCellStyle10.WrapMode = System.Windows.Forms.DataGridViewTriState.[True]
+        Me.dgKontodaten.ColumnHeadersDefaultCellStyle = DataGridViewCellStyle10
         Me.dgKontodaten.ColumnHeadersHeightSizeMode = System.Windows.Forms.DataGridViewColumnHeadersHeightSizeMode.AutoSize
         Me.TableLayoutPanel1.SetColumnSpan(Me.dgKontodaten, 2)
         DataGridViewCellStyle11.Alignment = System.Windows.Forms.DataGridViewContentAlignment.MiddleLeft
@@ -116,6 +118,7 @@ Partial Class FBereichEdit
         DataGridViewCellStyle11.SelectionBackColor = System.Drawing.Color.Khaki
         DataGridViewCellStyle11.SelectionForeColor = System.Drawing.SystemColors.ControlText
         DataGridViewCellStyle11.WrapMode = System.Windows.Forms.DataGridViewTriState.[False]
+        Me.dgKontodaten.DefaultCellStyle = DataGridViewCellStyle11
         Me.dgKontodaten.Dock = System.Windows.Forms.DockStyle.Fill
         Me.dgKontodaten.EnableHeadersVisualStyles = False
         Me.dgKontodaten.Location = New System.Drawing.Point(6, 35)
@@ -129,6 +132,7 @@ Partial Class FBereichEdit
         DataGridViewCellStyle12.SelectionBackColor = System.Drawing.SystemColors.Highlight
         DataGridViewCellStyle12.SelectionForeColor = System.Drawing.SystemColors.HighlightText
         DataGridViewCellStyle12.WrapMode = System.Windows.Forms.DataGridViewTriState.[True]
+        Me.dgKontodaten.RowHeadersDefaultCellStyle = DataGridViewCellStyle12
         Me.dgKontodaten.RowHeadersWidth = 25
         Me.dgKontodaten.SelectionMode = System.Windows.Forms.DataGridViewSelectionMode.FullRowSelect
         Me.dgKontodaten.ShowEditingIcon = False

@@ -50,7 +50,20 @@ Public Class FBereichEdit
 
     Private Sub LoadDaten()
         Try
+            Dim alt As DataTable = m_dt
             m_dt = DBLayerKonto.GetKontoAlle(m_ds)
+            ' Edits not yet saved are carried over to the reloaded rows, so that adding or deleting
+            ' an account keeps them for the next save.
+            If alt IsNot Nothing Then
+                For Each geaendert As DataRow In alt.Select("", "", DataViewRowState.ModifiedCurrent)
+                    For Each dr As DataRow In m_dt.Rows
+                        If dr("konto_uid").ToString() = geaendert("konto_uid").ToString() Then
+                            dr("konto_nr") = geaendert("konto_nr")
+                            dr("konto_name") = geaendert("konto_name")
+                        End If
+                    Next
+                Next
+            End If
 
             dgKontodaten.DataSource = m_dt
 
@@ -88,8 +101,6 @@ Public Class FBereichEdit
                     If MsgBox("Wollen Sie das Konto wirklich entfernen?", MsgBoxStyle.Question Or MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                         If DBLayerKonto.DeleteKontoByKontoUID(m_ds, drv("konto_uid").ToString()) Then
                             MsgBox("Das Löschen des Kontos war erfolgreich.", MsgBoxStyle.Information)
-                            ' LoadDaten replaces m_dt, so other rows edited but not yet saved lose
-                            ' their Modified state.
                             LoadDaten()
                         End If
                     End If

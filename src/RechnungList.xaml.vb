@@ -19,9 +19,9 @@ Public Class RechnungList
 	Private m_ds As ISHDataSource
 	Private m_PluginManager As ISH.PlugInLib.PlugInManager
 	''' <summary>
-	''' Shared, so each new instance replaces the view model for all instances.
+	''' Each list view has its own view model.
 	''' </summary>
-	Public Shared m_viewModel As RechnungsListViewModel
+	Public m_viewModel As RechnungsListViewModel
 	''' <summary>
 	''' Angabe der verschiedenen Bearbeitungszustände für eine Rechnung
 	''' </summary>
@@ -252,10 +252,11 @@ Public Class RechnungList
 									SqlZusatzKostenbezeichnung &= "and  (gueltigVon <= DATEFROMPARTS(@Jahr, 1, 1) or gueltigVon is null  or year(gueltigvon) = @Jahr) and (GueltigBis >= DATEFROMPARTS(@Jahr, 12, 31) or GueltigBis is null)" & vbNewLine
 									Dim dtZusatzKostenbezeichnung As DataTable = m_ds.RunQuery(SqlZusatzKostenbezeichnung, New DbParameter() {m_ds.GetNewParameter("ArealId", rw("areal_id")), m_ds.GetNewParameter("Jahr", rw("abrechnungsjahr"))})
 									For Each rwzus As DataRow In dtZusatzKostenbezeichnung.Rows
-										' Names are appended for every Kostenzusatz row, each
-										' ending in ";", so several such rows repeat the same
-										' names.
-										ZusatzKostenBezeichnung &= rwzus("Display_name").ToString & ";"
+										' Each name ends in ";" and is appended once, even when
+										' several Kostenzusatz rows find it.
+										If Not (";" & ZusatzKostenBezeichnung).Contains(";" & rwzus("Display_name").ToString & ";") Then
+											ZusatzKostenBezeichnung &= rwzus("Display_name").ToString & ";"
+										End If
 									Next
 								ElseIf rw("satzartid") = 1 Then
 									' Satzart 1 is summed as advance payment; all other satzarten
@@ -280,9 +281,10 @@ Public Class RechnungList
 						End If
 					Next
 					' This second pass needs the percentage from the first pass to be final.
-					' Example: bruttobetrag 250 with prozent 25 gives geskosten 1000.
+					' Example: bruttobetrag 250 with prozent 25 gives geskosten 1000. Without a
+					' percentage geskosten stays empty.
 					For Each rw As DataRow In e.UpdatedData.Rows
-						If rw("unterscheidung").ToString.ToLower = "grunddaten" Then
+						If rw("unterscheidung").ToString.ToLower = "grunddaten" AndAlso ZusatzKosten <> 0 Then
 							rw("geskosten") = (rw("bruttobetrag") * 100) / ZusatzKosten
 						End If
 					Next

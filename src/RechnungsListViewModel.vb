@@ -366,8 +366,8 @@ Public Class RechnungsListViewModel
             End If
             FilterRechnungen()
         Catch ex As Exception
-            ' Errors are only logged, not shown. The list keeps its previous contents.
-            ISH.LogHandler.LogError(GetType(RechnungsListViewModel), "Fehler", ex)
+            ' Errors are shown, so the user knows that the list does not match the filter.
+            ISH.LogHandler.ShowError(GetType(RechnungsListViewModel), "Fehler " & vbNewLine & ex.Message, ex)
         End Try
 
     End Sub

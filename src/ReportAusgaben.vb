@@ -4,8 +4,8 @@ Public Class ReportAusgaben
     Public Shared Sub ExcelReportRechnung(ByVal ds As ISHDataSource, ByVal ReportIDs As String,
                                                ByVal MsgAusgabe As Boolean, ByVal ExcelSpeicherort As String,
                                                ByVal dtvon As String, ByVal dtbis As String)
+        Dim xlapp, xlbooks, xlbook, xlsheets, xlsheet, oRange
         Try
-            Dim xlapp, xlbooks, xlbook, xlsheets, xlsheet, oRange
             ' Late-bound COM automation, which needs Option Strict Off. The instance is visible to
             ' the user while the report is built.
             xlapp = CreateObject("Excel.Application")
@@ -71,8 +71,9 @@ Public Class ReportAusgaben
             xlbooks = Nothing
             xlapp = Nothing
         Catch ex As Exception
-            ' Errors are only logged, not rethrown. An Excel instance started above stays open.
+            ' Errors are only logged, not rethrown. An Excel instance started above is quit.
             ISH.LogHandler.LogError(GetType(ReportAusgaben), "Fehler beim Excelreport", ex)
+            If xlapp IsNot Nothing Then xlapp.quit()
         End Try
     End Sub
     ''' <summary>
@@ -143,8 +144,8 @@ Public Class ReportAusgaben
         End Try
     End Sub
     ''' <summary>
-    ''' Writes one invoice into array row Rowidx, columns 1 to 56. An exception is swallowed,
-    ''' leaving the rest of that row empty while later rows are still written.
+    ''' Writes one invoice into array row Rowidx, columns 1 to 56. An exception is logged, leaving
+    ''' the rest of that row empty while later rows are still written.
     ''' </summary>
     Public Shared Sub ExcelReportDaten(ByRef x As Array, ByVal Rowidx As Integer, ByVal dr As DataRow)
         Try
@@ -253,6 +254,7 @@ Public Class ReportAusgaben
             x(Rowidx, y) = dr.Item("firmaintern").ToString() : y += 1
             x(Rowidx, y) = dr.Item("Sofortmassnahmen").ToString() : y += 1
         Catch ex As Exception
+            ISH.LogHandler.LogError(GetType(ReportAusgaben), "Fehler beim Excelreport", ex)
         End Try
     End Sub
     ''' <summary>

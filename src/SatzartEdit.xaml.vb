@@ -114,7 +114,7 @@ Public Class SatzartEdit
             Else
             End If
         Catch ex As Exception
-
+            LogError(GetType(SatzartEdit), "Fehler beim Löschen der Satzart", ex)
         End Try
     End Sub
     ''' <summary>
@@ -141,8 +141,8 @@ Public Class SatzartEdit
         End Get
     End Property
     ''' <summary>
-    ''' Only the result of the last updated row decides whether the success message appears. No
-    ''' message appears when no row was modified.
+    ''' The success message appears only when every modified row was updated. No message appears
+    ''' when no row was modified.
     ''' </summary>
     Private Sub OnSaveSatzart(param As Object)
         Try
@@ -153,12 +153,9 @@ Public Class SatzartEdit
             ' ones. Added and deleted rows are not saved here.
             Dim modRowArr As DataRow() = dt.Select("", "", DataViewRowState.ModifiedCurrent)
 
+            IsOK = modRowArr.Length > 0
             For Each dr In modRowArr
-                If DBLayer.UpdateSatzart(m_ds, dr) Then
-                    IsOK = True
-                Else
-                    IsOK = False
-                End If
+                If Not DBLayer.UpdateSatzart(m_ds, dr) Then IsOK = False
             Next
             If IsOK Then MsgBox("Update erfolgreich", MsgBoxStyle.Information)
         Catch ex As Exception

@@ -300,16 +300,8 @@ Public Class ucTreeViewBereiche
             trvBereiche.SelectedNode = tFMSNode
             If m_EnumModus = EnumModus.Verwalten Then
             ElseIf m_EnumModus = EnumModus.Zuweisen Then
-
-                ' In assignment mode this runs on every click on a node, not only on the check
-                ' box, and writes whatever Checked currently holds. A ticked node inserts the
-                ' assignment and an unticked one deletes it. KontoUID must be set beforehand.
-                If tFMSNode.Checked = True Then
-                    DBLayerKonto.InsertKontoBereichZuweisung(m_ds, KontoUID, tFMSNode.ID.ToString)
-                Else
-                    DBLayerKonto.DeletetKontoBereichZuweisung(m_ds, KontoUID, tFMSNode.ID.ToString)
-                End If
-
+                ' The assignment is written in AfterCheck: this event comes before a click on the
+                ' check box has toggled it.
 
             ElseIf m_EnumModus = EnumModus.Bericht Then
             End If
@@ -349,6 +341,7 @@ Public Class ucTreeViewBereiche
                 If IsFirstFound = True Then
                     trvBereiche.SelectedNode = Node
                     Node.EnsureVisible()
+                    IsFirstFound = False
 
                 End If
             End If
@@ -431,8 +424,9 @@ Public Class ucTreeViewBereiche
     ''' <remarks></remarks>
     Private Sub BaumNeuladenToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles BaumNeuladenToolStripMenuItem.Click
         LoadTree()
-        ' LoadTree builds new nodes without check marks. The assignments reappear only when
-        ' KontoUID is set again.
+        ' LoadTree builds new nodes without check marks, so the account's assignments are ticked
+        ' again.
+        LoadTreeZuweisungen(m_KontoUID)
         trvBereiche.ExpandAll()
     End Sub
 
@@ -471,7 +465,7 @@ Public Class ucTreeViewBereiche
         ' cleared.
         For Each d In n.Nodes
             If m_ListOfZugewieseneKnoten.Contains(d.ID.ToString) = True Then
-                ' Setting Checked from code raises AfterCheck but not NodeMouseClick, so loading
+                ' Setting Checked from code raises AfterCheck with the action Unknown, so loading
                 ' the marks writes nothing to the database.
                 d.Checked = True
             Else
@@ -484,7 +478,16 @@ Public Class ucTreeViewBereiche
 
     Private Sub trvBereiche_AfterCheck(sender As Object, e As TreeViewEventArgs) Handles trvBereiche.AfterCheck
         Try
-
+            ' In assignment mode a tick by the user inserts the assignment and an untick deletes
+            ' it. KontoUID must be set beforehand.
+            If m_EnumModus = EnumModus.Zuweisen AndAlso e.Action <> TreeViewAction.Unknown Then
+                Dim tFMSNode As FmsNode = e.Node
+                If tFMSNode.Checked = True Then
+                    DBLayerKonto.InsertKontoBereichZuweisung(m_ds, KontoUID, tFMSNode.ID.ToString)
+                Else
+                    DBLayerKonto.DeletetKontoBereichZuweisung(m_ds, KontoUID, tFMSNode.ID.ToString)
+                End If
+            End If
 
         Catch ex As Exception
             ShowError(GetType(ucTreeViewBereiche), "Fehler beim Aftercheck " & vbNewLine & ex.Message, ex)

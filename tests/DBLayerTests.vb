@@ -227,6 +227,12 @@ Public Class DBLayerTests
         DBLayer.InsertUpdateRechnungPos(ds, pos, KopfZeile(kopf))
         Assert.Equal("A-100 - Haupt - Keller", DBLayer.GetAuftragNummerTextFromRechnungId(ds, posId))
         Assert.Equal("A-100.2-Keller", DBLayer.GetPositionenByRechnungsID(ds, kopf).Select("AutoID=" & posId)(0)("AuftragName"))
+
+        ' A database error is shown with its message and reported as failed.
+        Using a As New Antworten(System.Windows.Forms.DialogResult.OK)
+            Assert.False(DBLayer.InsertUpdateRechnungPos(Db.OhneDatenbank, pos, KopfZeile(kopf)))
+            Assert.Contains("rv_fehlt", a.Texte.Single)
+        End Using
     End Sub
 
     <Fact>
@@ -348,5 +354,10 @@ Public Class DBLayerTests
         Assert.Equal(0, DBLayer.GetPositionenByRechnungsID(ds, kopf).Rows.Count)
         Assert.Equal({kopf}, ds.RunQuery("select AutoID from T_RV_RECHNUNGEN").Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))))
         Assert.Equal(1, DBLayer.GetRechnungZusatzinfo(ds, kopf).Rows.Count)
+
+        ' A delete that fails is reported as failed.
+        infos = DBLayer.GetRechnungZusatzinfo(ds, kopf)
+        infos.Rows(0).Delete()
+        Assert.False(DBLayer.InsertUpdateRechnungZusatzInfo(Db.OhneDatenbank, infos, KopfZeile(kopf)))
     End Sub
 End Class

@@ -36,6 +36,11 @@ Public Module Db
         Return Insert(ds, "T_RV_RECHNUNGEN", columnsAndValues.Concat({"CRDAT", Now}).ToArray)
     End Function
 
+    ''' <summary>A data source whose database does not exist, so that every statement fails.</summary>
+    Public Function OhneDatenbank() As ISHDataSource
+        Return New ISHDataSource(If(Environment.GetEnvironmentVariable("RV_DB"), ISHDataSource.DefaultConnectionString) & ";Database=rv_fehlt")
+    End Function
+
     Public Function Ids(view As DataView) As List(Of Integer)
         Return view.Cast(Of DataRowView).Select(Function(r) CInt(r("AutoID"))).OrderBy(Function(i) i).ToList
     End Function

@@ -41,7 +41,7 @@ Public Class FormTests
     Public Sub KontenAnlegenAendernLoeschenUndSchliessen()
         Dim ds = Bereichsbaum()
         DBLayerKonto.InsertKonto(ds, "200")
-        Using f As New FBereichEdit(ds), a As New Antworten(DialogResult.OK, DialogResult.OK, DialogResult.Yes, DialogResult.OK, DialogResult.No, DialogResult.Yes)
+        Using f As New FBereichEdit(ds), a As New Antworten(DialogResult.OK, DialogResult.OK, DialogResult.OK, DialogResult.OK, DialogResult.Yes, DialogResult.OK, DialogResult.No, DialogResult.Yes)
             f.Show()
             Dim grid = Finde(Of DataGridView)(f, "dgKontodaten")
             Assert.Equal({"colkonto", "colkontoName", "colkontoZuw", "colDelete"}, grid.Columns.Cast(Of DataGridViewColumn).Select(Function(c) c.Name))
@@ -63,11 +63,18 @@ Public Class FormTests
             Assert.False(Finde(Of Button)(f, "cmdSave").Enabled)
             Assert.Equal({"100", "Heizung", "anderswo"}, ds.RunQuery("select KONTO_NAME from T_FM_KONTEN order by KONTO_NR").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString))
 
+            ' An edit made before adding an account is still saved afterwards.
+            Eingeben(grid, 2, "colkontoName", "Lüftung")
+            Finde(Of TextBox)(f, "tbKontoAdd").Text = "400"
+            Finde(Of Button)(f, "cmdKontoAdd").PerformClick()
+            Finde(Of Button)(f, "cmdSave").PerformClick()
+            Assert.Equal({"100", "Heizung", "Lüftung", "400"}, ds.RunQuery("select KONTO_NAME from T_FM_KONTEN order by KONTO_NR").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString))
+
             ' Deleting asks, then the account and its assignments go.
             Ausloesen(grid, "OnCellClick", New DataGridViewCellEventArgs(grid.Columns("colDelete").Index, 0))
-            Assert.Equal({"200", "300"}, ds.RunQuery("select KONTO_NR from T_FM_KONTEN order by KONTO_NR").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString))
+            Assert.Equal({"200", "300", "400"}, ds.RunQuery("select KONTO_NR from T_FM_KONTEN order by KONTO_NR").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString))
             Assert.Equal(0, ds.RunQuery("select * from T_FM_KONTEN_BEREICH_ASSIGN").Rows.Count)
-            Assert.Equal(2, grid.Rows.Count)
+            Assert.Equal(3, grid.Rows.Count)
 
             ' Closing with unsaved edits asks: No keeps the form open, Yes closes it.
             Eingeben(grid, 0, "colkontoName", "ungespeichert")
@@ -75,8 +82,8 @@ Public Class FormTests
             Assert.True(f.Visible)
             Finde(Of Button)(f, "cmdClose").PerformClick()
             Assert.False(f.Visible)
-            Assert.Equal({"Anlegen des Konto erfolgreich.", "Speichern erfolgreich", "Wollen Sie das Konto wirklich entfernen?", "Das Löschen des Kontos war erfolgreich."}, a.Texte.Take(4))
-            Assert.Equal(6, a.Texte.Count)
+            Assert.Equal({"Anlegen des Konto erfolgreich.", "Speichern erfolgreich", "Anlegen des Konto erfolgreich.", "Speichern erfolgreich", "Wollen Sie das Konto wirklich entfernen?", "Das Löschen des Kontos war erfolgreich."}, a.Texte.Take(6))
+            Assert.Equal(8, a.Texte.Count)
             Assert.Equal("Heizung", ds.RunQuery("select KONTO_NAME from T_FM_KONTEN order by KONTO_NR").Rows(0)(0))
         End Using
     End Sub
@@ -139,15 +146,19 @@ Public Class FormTests
             Ausloesen(grid, "OnCellClick", New DataGridViewCellEventArgs(0, 1))
             Assert.Equal({"Süd"}, Alle(trv.Nodes).Where(Function(n) n.Checked).Select(Function(n) n.Text))
 
-            ' A click on a node stores what its tick says.
+            ' A click on a check box stores the new tick; Windows reports the click on the node
+            ' before the tick changes.
             For Each name In {"Nord", "Süd"}
                 Dim n = Knoten(trv, name)
-                n.Checked = Not n.Checked
                 Ausloesen(trv, "OnNodeMouseClick", New TreeNodeMouseClickEventArgs(n, MouseButtons.Left, 1, n.Bounds.X + 2, n.Bounds.Y + 2))
+                n.Checked = Not n.Checked
+                Ausloesen(trv, "OnAfterCheck", New TreeViewEventArgs(n, TreeViewAction.ByMouse))
             Next
             Assert.Equal({BereichUid(ds, "Nord")}, DBLayerKonto.GetKontoBereicheZuweisungen(ds, konto200).Rows.Cast(Of DataRow).Select(Function(r) r("KONTO_BEREICH_UID").ToString))
 
+            ' Reloading keeps the account's ticks.
             Menue(trv, "BaumNeuladenToolStripMenuItem").PerformClick()
+            Assert.Equal({"Nord"}, Alle(trv.Nodes).Where(Function(n) n.Checked).Select(Function(n) n.Text))
             Assert.Equal(4, Alle(trv.Nodes).Count)
             Assert.True(Alle(trv.Nodes).All(Function(n) n.IsExpanded OrElse n.Nodes.Count = 0))
             Assert.Empty(a.Texte)
