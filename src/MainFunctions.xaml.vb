@@ -257,9 +257,9 @@ Partial Public Class MainFunctions
             Else
                 tbSkontobetrag.Text = ""
                 m_ViewModel.LoadRechnung("SkontoBruttoBetrag") = DBNull.Value
-                ' Without a usable Bruttobetrag and rate, the rate is cleared as well as the
-                ' amount.
-                m_ViewModel.LoadRechnung("Skonto") = DBNull.Value
+                ' An unusable rate is cleared as well as the amount; a rate entered before the
+                ' Bruttobetrag is kept.
+                If Not IsNumeric(tbSkonto.Text) Then m_ViewModel.LoadRechnung("Skonto") = DBNull.Value
             End If
         Catch ex As Exception
             ShowError(GetType(MainFunctions), "Fehler beim Berechnen Skontobetrag " & vbCrLf & ex.Message, ex)
@@ -331,6 +331,7 @@ Partial Public Class MainFunctions
                 tbNettobetrag.Text = FormatNumber(tbNettobetrag.Text, 2)
                 m_ViewModel.LoadRechnung("Nettobetrag") = tbNettobetrag.Text
                 BerechnenBruttoBetrag()
+                BerechnenSkontoBetrag()
                 AnweisungsbetragBerechnen()
             End If
         Catch ex As Exception

@@ -246,7 +246,7 @@ Partial Public Class MainFunctionsViewModel
                     System.Windows.Threading.Dispatcher.CurrentDispatcher.BeginInvoke(
                         New Action(
                             Sub()
-                                m_SelectedRechnungstyp = oldvalue
+                                SelectedRechnungstyp = oldvalue
                                 m_AllowUpdate = True
                             End Sub))
 
@@ -290,6 +290,7 @@ Partial Public Class MainFunctionsViewModel
         Set(value As DataRowView)
             m_SelectedSatzart = value
             OnPropertyChanged("SelectedSatzart")
+            If m_SelectedSatzart Is Nothing Then Exit Property
 
             'Satzarttext einfügen
             Dim tSatzart As DataRowView = DBLayer.GetSatzartenByID(m_ds, m_SelectedSatzart("SatzartID"))
@@ -588,6 +589,7 @@ Partial Public Class MainFunctionsViewModel
             SelectLiegenschaft = tbl.DefaultView
 
         Catch ex As Exception
+            ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
         End Try
     End Sub
     Private Sub LoadKostenstellen()
@@ -898,9 +900,9 @@ Partial Public Class MainFunctionsViewModel
                 MsgBox("Fehler beim Speichern", vbExclamation)
             End If
 
-            ' Reached after every save that did not throw, whatever the results above. Later
-            ' saves update the stored record, and the copy flag is cleared.
-            m_Status = RechnungList.ModeEnumRechnung.Bearbeiten
+            ' Once the invoice is stored, later saves update it. The copy flag is cleared after
+            ' every save that did not throw.
+            If boolRechnung = True Then m_Status = RechnungList.ModeEnumRechnung.Bearbeiten
             m_Copy = False
             If m_SecPolicyZusatzinfoDefault.GroupLevel > 500 Then
 
@@ -978,7 +980,7 @@ Partial Public Class MainFunctionsViewModel
         If Not IsDBNull(LoadRechnung.Row("autoid")) Then
             m_Rechnungsnr = LoadRechnung.Row("RechnungsNr")
 
-            Dim tDoc As New ISH.BLL.LROOE.FDoc(m_ds, m_PluingManager, m_CatID, m_WID, LoadRechnung.Row("autoid"), m_secPolicy.AllowWrite, ISH.PropertyService.Get("RKVView.Rechnungsverwaltung.DokumentenUpload", "d: \Temp"))
+            Dim tDoc As New ISH.BLL.LROOE.FDoc(m_ds, m_PluingManager, m_CatID, m_WID, LoadRechnung.Row("autoid"), m_secPolicy.AllowWrite, ISH.PropertyService.Get("RKVView.Rechnungsverwaltung.DokumentenUpload", "d:\Temp"))
             tDoc.DocServerPath = ISH.PropertyService.Get("RKVView.Documents.DocServerPath", "L:\RKVView_Dokumente")
             tDoc.DocServerVerifyPath = ISH.PropertyService.Get("RKVView.Documents.DocServerVerifyPath", "L:\RKVView_Dokumente\Verify")
             tDoc.DocServerTimeOut = ISH.PropertyService.Get("RKVView.Documents.Timeout", 120)
@@ -1107,8 +1109,8 @@ Partial Public Class MainFunctionsViewModel
         End Get
     End Property
     ''' <summary>
-    ''' Saves like OnSave but without the copy case, then closes the screen before a failed save
-    ''' is reported. Exceptions here are only logged.
+    ''' Saves like OnSave but without the copy case, then closes the screen. A failed save is
+    ''' reported and the screen stays open. Exceptions here are only logged.
     ''' </summary>
     Private Sub OnAbschliessen(param As Object)
         Try
@@ -1118,7 +1120,7 @@ Partial Public Class MainFunctionsViewModel
             If m_Status = RechnungList.ModeEnumRechnung.Neu Then
 
                 boolRechnung = DBLayer.InsertUpdateRechnung(m_ds, LoadRechnung, RechnungList.ModeEnumRechnung.Neu)
-                m_Status = RechnungList.ModeEnumRechnung.Bearbeiten
+                If boolRechnung = True Then m_Status = RechnungList.ModeEnumRechnung.Bearbeiten
 
             ElseIf m_Status = RechnungList.ModeEnumRechnung.Bearbeiten Then
                 boolRechnung = DBLayer.InsertUpdateRechnung(m_ds, LoadRechnung, RechnungList.ModeEnumRechnung.Bearbeiten)
@@ -1132,9 +1134,8 @@ Partial Public Class MainFunctionsViewModel
             End If
 
 
-            OnCancel(Nothing)
-
             If boolRechnung = True And boolResult Then
+                OnCancel(Nothing)
             Else
                 MsgBox("Fehler beim Speichern", vbExclamation)
             End If

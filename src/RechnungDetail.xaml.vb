@@ -213,7 +213,7 @@ Public Class RechnungDetail
                 m_ViewModel.LoadRechnung.Item("SkontoNettobetrag") = DBNull.Value
                 ' An empty or non-numeric Skonto also clears the Skonto column, so an unusable
                 ' percentage is not kept in the row.
-                m_ViewModel.LoadRechnung.Item("Skonto") = DBNull.Value
+                If Not IsNumeric(tbSkonto.Text) Then m_ViewModel.LoadRechnung.Item("Skonto") = DBNull.Value
             End If
             'Berechnet den Skontobetrag aus dem Bruttobetrag
             If Not tbSkonto.Text.ToString = String.Empty AndAlso Not tbBruttoBetrag.Text = String.Empty _
@@ -226,7 +226,7 @@ Public Class RechnungDetail
             Else
                 tbSkontobetrag.Text = ""
                 m_ViewModel.LoadRechnung.Item("SkontoBruttoBetrag") = DBNull.Value
-                m_ViewModel.LoadRechnung.Item("Skonto") = DBNull.Value
+                If Not IsNumeric(tbSkonto.Text) Then m_ViewModel.LoadRechnung.Item("Skonto") = DBNull.Value
             End If
 
 
@@ -309,6 +309,7 @@ Public Class RechnungDetail
                 tbNettobetrag.Text = FormatNumber(tbNettobetrag.Text, 2)
                 m_ViewModel.LoadRechnung.Item("Nettobetrag") = tbNettobetrag.Text
                 BerechnenBruttoBetrag()
+                BerechnenSkontoBetrag()
                 AnweisungsbetragBerechnen()
             End If
 

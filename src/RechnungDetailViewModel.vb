@@ -555,7 +555,7 @@ Partial Public Class RechnungDetailViewModel
             LiegenschaftDatatable.DefaultView.Sort = "namegesamt"
             SelectLiegenschaft = LiegenschaftDatatable.DefaultView
         Catch ex As Exception
-
+            LogHandler.LogError(GetType(RechnungDetailViewModel), "Fehler", ex)
         End Try
     End Sub
     Private Sub LoadKostenstellen()
@@ -889,6 +889,8 @@ Partial Public Class RechnungDetailViewModel
         Dim temp As Decimal = 0
         ' DBNull and unparsable amounts add nothing to the sums.
         For Each memRow In m_RechPos.Table.Rows
+            ' A deleted position cannot be read and no longer counts.
+            If memRow.RowState = DataRowState.Deleted Then Continue For
             temp = 0
             If Not IsDBNull(memRow(cntNetto)) Then
                 If Decimal.TryParse(memRow(cntNetto), temp) Then
@@ -994,6 +996,7 @@ Partial Public Class RechnungDetailViewModel
             Dim returnValue As Boolean = False
             Dim returnValue2 As Boolean = False
             Dim returnValue3 As Boolean = False
+            Dim returnValue4 As Boolean = False
             ' A copy is always inserted as a new invoice, even when the screen was opened for
             ' editing.
             If m_Status = RechnungList.ModeEnumRechnung.Neu Or m_Copy Then
@@ -1015,18 +1018,18 @@ Partial Public Class RechnungDetailViewModel
             If returnValue3 Then
                 RechPos.Table.AcceptChanges()
             End If
-            returnValue2 = DBLayer.InsertUpdateRechnungPos(m_ds, RechPos.Table, LoadRechnung)
+            returnValue4 = DBLayer.InsertUpdateRechnungPos(m_ds, RechPos.Table, LoadRechnung)
             If returnValue3 Then
                 RechPos.Table.AcceptChanges()
             End If
-            If returnValue = True AndAlso returnValue2 = True Then
+            If returnValue = True AndAlso returnValue2 = True AndAlso returnValue3 = True AndAlso returnValue4 = True Then
                 m_Saved = True
             Else
                 MsgBox("Fehler beim Speichern", MsgBoxStyle.Exclamation)
             End If
-            ' After the first save the invoice exists, so any further save must update it rather
-            ' than insert it again.
-            m_Status = RechnungList.ModeEnumRechnung.Bearbeiten
+            ' Once the invoice is stored, any further save must update it rather than insert it
+            ' again.
+            If returnValue = True Then m_Status = RechnungList.ModeEnumRechnung.Bearbeiten
             ' Reloads the positions from the database and reattaches the handlers to the new
             ' table.
             LoadRechPos()
@@ -1111,7 +1114,7 @@ Partial Public Class RechnungDetailViewModel
 
         If Not IsDBNull(LoadRechnung.Row("autoid")) Then
             m_Rechnungsnr = LoadRechnung.Row("RechnungsNr")
-            Dim frm As New LROOE.FDoc(m_ds, m_PluingManager, m_CatID, m_WID, LoadRechnung.Row("autoid"), IsAlllowedToWrite(), ISH.PropertyService.Get(Of String)("RKVView.Rechnungsverwaltung.DokumentenUpload", "d: \Temp"))
+            Dim frm As New LROOE.FDoc(m_ds, m_PluingManager, m_CatID, m_WID, LoadRechnung.Row("autoid"), IsAlllowedToWrite(), ISH.PropertyService.Get(Of String)("RKVView.Rechnungsverwaltung.DokumentenUpload", "d:\Temp"))
             frm.DocServerPath = ISH.PropertyService.Get(Of String)("RKVView.Documents.DocServerPath", "L:\RKVView_Dokumente")
             frm.DocServerVerifyPath = ISH.PropertyService.Get(Of String)("RKVView.Documents.DocServerVerifyPath", "L:\RKVView_Dokumente\Verify")
             frm.DocServerTimeOut = ISH.PropertyService.Get(Of Integer)("RKVView.Documents.Timeout", 120)
@@ -1234,7 +1237,8 @@ Partial Public Class RechnungDetailViewModel
 
     End Property
     ''' <summary>
-    ''' Saves only the header and the notes, not the positions, then closes through OnCancel.
+    ''' Saves only the header and the notes, not the positions, then closes through OnCancel. A
+    ''' failed save is reported and the screen stays open.
     ''' </summary>
     Private Sub OnAbschliessen(ByVal param As Object)
         Try
@@ -1242,7 +1246,7 @@ Partial Public Class RechnungDetailViewModel
             Dim returnValue2 As Boolean = False
             If m_Status = RechnungList.ModeEnumRechnung.Neu Then
                 returnValue = DBLayer.InsertUpdateRechnung(m_ds, LoadRechnung, RechnungList.ModeEnumRechnung.Neu)
-                m_Status = RechnungList.ModeEnumRechnung.Bearbeiten
+                If returnValue = True Then m_Status = RechnungList.ModeEnumRechnung.Bearbeiten
             ElseIf m_Status = RechnungList.ModeEnumRechnung.Bearbeiten Then
                 returnValue = DBLayer.InsertUpdateRechnung(m_ds, LoadRechnung, RechnungList.ModeEnumRechnung.Bearbeiten)
                 LoadRechnung("CHDAT") = Now
@@ -1254,8 +1258,8 @@ Partial Public Class RechnungDetailViewModel
             ' Set before OnCancel closes the window, so the list's Closing handler reloads.
             If returnValue = True AndAlso returnValue2 = True Then
                 m_Saved = True
+                OnCancel(Nothing)
             End If
-            OnCancel(Nothing)
             If returnValue = True AndAlso returnValue2 = True Then
 
             Else
@@ -1817,6 +1821,7 @@ Partial Public Class RechnungDetailViewModel
                 End If
             Else
                 MsgBox("Art muss ausgewählt werden.", MsgBoxStyle.Information, "Rechnungsverwaltung")
+                Return False
             End If
             ' Row errors are set by ZusatzInfoChanged; any note row with an empty Info blocks the
             ' save.
