@@ -145,15 +145,21 @@ Public Class FBereichEdit
         Try
             ' Only edits are written here, because adding and deleting go to the database right
             ' away.
+            Dim IsOK As Boolean = True
             For Each dr As DataRow In m_dt.Rows
                 If dr.RowState = DataRowState.Modified Then
-                    DBLayerKonto.UpdateKontodaten(m_ds, dr)
+                    If Not DBLayerKonto.UpdateKontodaten(m_ds, dr) Then IsOK = False
                 End If
             Next
 
-            MsgBox("Speichern erfolgreich", MsgBoxStyle.Information)
-            ' On an exception this line is skipped, so the close warning stays active.
-            cmdSave.Enabled = False
+            If IsOK Then
+                MsgBox("Speichern erfolgreich", MsgBoxStyle.Information)
+                ' On a failure or an exception this line is skipped, so the close warning stays
+                ' active.
+                cmdSave.Enabled = False
+            Else
+                MsgBox("Fehler beim Speichern", MsgBoxStyle.Exclamation)
+            End If
         Catch ex As Exception
             LogHandler.ShowError(GetType(FBereichEdit), "Fehler beim Speichern " & ex.Message, ex)
         End Try

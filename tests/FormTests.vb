@@ -41,7 +41,7 @@ Public Class FormTests
     Public Sub KontenAnlegenAendernLoeschenUndSchliessen()
         Dim ds = Bereichsbaum()
         DBLayerKonto.InsertKonto(ds, "200")
-        Using f As New FBereichEdit(ds), a As New Antworten(DialogResult.OK, DialogResult.OK, DialogResult.OK, DialogResult.OK, DialogResult.Yes, DialogResult.OK, DialogResult.No, DialogResult.Yes)
+        Using f As New FBereichEdit(ds), a As New Antworten(DialogResult.OK, DialogResult.OK, DialogResult.OK, DialogResult.OK, DialogResult.Yes, DialogResult.OK, DialogResult.OK, DialogResult.No, DialogResult.Yes)
             f.Show()
             Dim grid = Finde(Of DataGridView)(f, "dgKontodaten")
             Assert.Equal({"colkonto", "colkontoName", "colkontoZuw", "colDelete"}, grid.Columns.Cast(Of DataGridViewColumn).Select(Function(c) c.Name))
@@ -76,14 +76,19 @@ Public Class FormTests
             Assert.Equal(0, ds.RunQuery("select * from T_FM_KONTEN_BEREICH_ASSIGN").Rows.Count)
             Assert.Equal(3, grid.Rows.Count)
 
+            ' A save that fails says so and keeps the edit pending.
+            Eingeben(grid, 0, "colkontoName", New String("x"c, 300))
+            Finde(Of Button)(f, "cmdSave").PerformClick()
+            Assert.True(Finde(Of Button)(f, "cmdSave").Enabled)
+
             ' Closing with unsaved edits asks: No keeps the form open, Yes closes it.
             Eingeben(grid, 0, "colkontoName", "ungespeichert")
             Finde(Of Button)(f, "cmdClose").PerformClick()
             Assert.True(f.Visible)
             Finde(Of Button)(f, "cmdClose").PerformClick()
             Assert.False(f.Visible)
-            Assert.Equal({"Anlegen des Konto erfolgreich.", "Speichern erfolgreich", "Anlegen des Konto erfolgreich.", "Speichern erfolgreich", "Wollen Sie das Konto wirklich entfernen?", "Das Löschen des Kontos war erfolgreich."}, a.Texte.Take(6))
-            Assert.Equal(8, a.Texte.Count)
+            Assert.Equal({"Anlegen des Konto erfolgreich.", "Speichern erfolgreich", "Anlegen des Konto erfolgreich.", "Speichern erfolgreich", "Wollen Sie das Konto wirklich entfernen?", "Das Löschen des Kontos war erfolgreich.", "Fehler beim Speichern"}, a.Texte.Take(7))
+            Assert.Equal(9, a.Texte.Count)
             Assert.Equal("Heizung", ds.RunQuery("select KONTO_NAME from T_FM_KONTEN order by KONTO_NR").Rows(0)(0))
         End Using
     End Sub
