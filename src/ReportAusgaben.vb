@@ -4,7 +4,7 @@ Public Class ReportAusgaben
     Public Shared Sub ExcelReportRechnung(ByVal ds As ISHDataSource, ByVal ReportIDs As String,
                                                ByVal MsgAusgabe As Boolean, ByVal ExcelSpeicherort As String,
                                                ByVal dtvon As String, ByVal dtbis As String)
-        Dim xlapp, xlbooks, xlbook, xlsheets, xlsheet, oRange
+        Dim xlapp, xlbook, xlsheet, oRange
         Try
             ' Late-bound COM automation, which needs Option Strict Off. The instance is visible to
             ' the user while the report is built.
@@ -14,61 +14,56 @@ Public Class ReportAusgaben
 
             ' The new Excel instance has only the workbook just added, so index 1 is that
             ' workbook.
-            xlbooks = xlapp.Workbooks(1)
-            xlsheets = xlapp.Worksheets(1)
-            xlsheet = xlsheets.Range("A1")
-            Dim ersteSpalte As Integer = 2, erstezeile As Integer = 1
-            ' spalte is used as the array row index. It starts at 2 because row 1 holds the
-            ' headers.
-            Dim spalte As Integer = ersteSpalte, xZeile As Integer = erstezeile
-            oRange = xlsheets.Columns("C:C")
+            xlbook = xlapp.Workbooks(1)
+            xlsheet = xlapp.Worksheets(1)
+            ' zeile is the array row index. It starts at 2 because row 1 holds the headers.
+            Dim zeile As Integer = 2
+            oRange = xlsheet.Columns("C:C")
             oRange.NumberFormat = "@"
-            oRange = xlsheets.Columns("G:G")
+            oRange = xlsheet.Columns("G:G")
             oRange.NumberFormat = "@"
-            oRange = xlsheets.Columns("I:I")
+            oRange = xlsheet.Columns("I:I")
             oRange.NumberFormat = "@"
-            oRange = xlsheets.Columns("J:J")
+            oRange = xlsheet.Columns("J:J")
             oRange.NumberFormat = "@"
             ' These letters are tied to position: K=11 Rechnungsdatum, V=22 Valutadatum, AE=31
             ' DatumReAusgang, AH=34 Per, AJ=36 DatumGarantie. Adding a column before them shifts
             ' every date format.
-            oRange = xlsheets.Columns("K:K")
+            oRange = xlsheet.Columns("K:K")
             oRange.NumberFormat = "dd.MM.yyyy"
-            oRange = xlsheets.Columns("V:V")
+            oRange = xlsheet.Columns("V:V")
             oRange.NumberFormat = "dd.MM.yyyy"
-            oRange = xlsheets.Columns("AE:AE")
+            oRange = xlsheet.Columns("AE:AE")
             oRange.NumberFormat = "dd.MM.yyyy"
-            oRange = xlsheets.Columns("AH:AH")
+            oRange = xlsheet.Columns("AH:AH")
             oRange.NumberFormat = "dd.MM.yyyy"
-            oRange = xlsheets.Columns("AJ:AJ")
+            oRange = xlsheet.Columns("AJ:AJ")
             oRange.NumberFormat = "dd.MM.yyyy"
 
             Dim Rechnungen As DataView = DBLayer.GetAlleRechnungen(ds, ReportIDs, dtvon, dtbis)
             Dim tab As DataTable = Rechnungen.Table
-            Dim obj As System.Array = xlsheets.UsedRange.Value2
             ' The array is 1-based and spans columns A to BE (57) and the invoice count plus 10
             ' rows. Row 1 takes the headers and rows 2 to count+1 the invoices, so every invoice
             ' fits. The unused rows stay empty when written back.
-            obj = xlsheets.Range("A1:BE" & tab.Rows.Count + 10).Value2
+            Dim obj As System.Array = xlsheet.Range("A1:BE" & tab.Rows.Count + 10).Value2
             ExcelReportUeberschrift(obj, 1)
             For Each row As DataRow In tab.Rows
-                ExcelReportDaten(obj, spalte, row)
-                spalte += 1
+                ExcelReportDaten(obj, zeile, row)
+                zeile += 1
             Next
             ' The whole block goes to Excel in one assignment rather than one COM call per cell.
-            xlsheets.Range("A1:BE" & tab.Rows.Count + 10).Value2 = obj
-            xlsheets.Columns("A:BE").EntireColumn.AutoFit()
+            xlsheet.Range("A1:BE" & tab.Rows.Count + 10).Value2 = obj
+            xlsheet.Columns("A:BE").EntireColumn.AutoFit()
             ' With a message, Excel stays open and unsaved for the user. Otherwise the workbook is
             ' saved to ExcelSpeicherort and Excel quits.
             If MsgAusgabe = True Then
                 MsgBox("Excelreport erfolgreich.", MsgBoxStyle.Information)
             Else
-                xlbooks.saveas(FileName:=ExcelSpeicherort)
+                xlbook.saveas(FileName:=ExcelSpeicherort)
                 xlapp.quit()
             End If
 
-            xlbooks = Nothing
-            xlbooks = Nothing
+            xlbook = Nothing
             xlapp = Nothing
         Catch ex As Exception
             ' Errors are only logged, not rethrown. An Excel instance started above is quit.
