@@ -144,7 +144,7 @@ Public Class ucTreeViewBereiche
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Public Sub TreeView1_ItemDrag(ByVal sender As System.Object, ByVal e As System.Windows.Forms.ItemDragEventArgs) Handles trvBereiche.ItemDrag
+    Public Sub trvBereiche_ItemDrag(ByVal sender As System.Object, ByVal e As System.Windows.Forms.ItemDragEventArgs) Handles trvBereiche.ItemDrag
         'Set the drag node and initiate the DragDrop
         If m_EnumModus = EnumModus.Verwalten Then
             ' Only the management mode starts a drag; in other modes nodes cannot be moved.
@@ -159,7 +159,7 @@ Public Class ucTreeViewBereiche
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Public Sub TreeView1_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles trvBereiche.DragEnter
+    Public Sub trvBereiche_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles trvBereiche.DragEnter
         ' DoDragDrop stores the node under its type's full name, so this format string must equal
         ' FmsNode's namespace and class name. If the class is moved or renamed, every drop is
         ' refused.
@@ -176,7 +176,7 @@ Public Class ucTreeViewBereiche
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Public Sub TreeView1_DragOver(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles trvBereiche.DragOver
+    Public Sub trvBereiche_DragOver(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles trvBereiche.DragOver
         Dim treeViewer As System.Windows.Forms.TreeView
         Dim targetPoint As Point
         Dim targetNode As System.Windows.Forms.TreeNode
@@ -184,7 +184,7 @@ Public Class ucTreeViewBereiche
         Dim parentNode As System.Windows.Forms.TreeNode
         If e.Data.GetDataPresent("Rechnungsverwaltung.Core.FmsNode", True) Then
             treeViewer = DirectCast(sender, System.Windows.Forms.TreeView)
-            targetPoint = DirectCast(sender, System.Windows.Forms.TreeView).PointToClient(New Point(e.X, e.Y))
+            targetPoint = treeViewer.PointToClient(New Point(e.X, e.Y))
             If treeViewer.GetNodeAt(targetPoint) IsNot Nothing AndAlso treeViewer.GetNodeAt(targetPoint).GetType().Name = "FmsNode" Then
                 targetNode = DirectCast(treeViewer.GetNodeAt(targetPoint), FmsNode)
                 If treeViewer IsNot targetNode Then
@@ -192,7 +192,7 @@ Public Class ucTreeViewBereiche
                     ' position, so this selection during drag-over decides where the node lands.
                     treeViewer.SelectedNode = targetNode
                     ' check if target is not the dragged node itself or a child of it
-                    newNode = DirectCast(DirectCast(e.Data.GetData("Rechnungsverwaltung.Core.FmsNode"), TreeNode), FmsNode)
+                    newNode = DirectCast(e.Data.GetData("Rechnungsverwaltung.Core.FmsNode"), FmsNode)
 
                     ' Walk from the hovered node up to the root. If the dragged node is met on the
                     ' way, the target is the node itself or one of its descendants, and dropping
@@ -222,19 +222,17 @@ Public Class ucTreeViewBereiche
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Public Sub TreeView1_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles trvBereiche.DragDrop
+    Public Sub trvBereiche_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles trvBereiche.DragDrop
         Dim treeViewer As System.Windows.Forms.TreeView
         Dim targetNode As System.Windows.Forms.TreeNode
         Dim newNode As System.Windows.Forms.TreeNode
-        Dim newImageNode As System.Windows.Forms.TreeNode
         ' The question is asked before the data is checked. Answering No leaves both the tree and
         ' the database unchanged.
         If MsgBox("Wollen Sie den Bereich wirklich verschieben? ", MsgBoxStyle.Question Or MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
             If e.Data.GetDataPresent("Rechnungsverwaltung.Core.FmsNode", True) Then
                 treeViewer = DirectCast(sender, System.Windows.Forms.TreeView)
-                newImageNode = DirectCast(e.Data.GetData("Rechnungsverwaltung.Core.FmsNode"), TreeNode)
-                newNode = DirectCast(newImageNode, System.Windows.Forms.TreeNode)
-                targetNode = DirectCast(treeViewer.SelectedNode, System.Windows.Forms.TreeNode)
+                newNode = DirectCast(e.Data.GetData("Rechnungsverwaltung.Core.FmsNode"), TreeNode)
+                targetNode = treeViewer.SelectedNode
 
                 If targetNode.GetType().Name = "FmsNode" Then
                     ' A TreeNode can sit in only one Nodes collection, so it is detached from its
@@ -294,7 +292,7 @@ Public Class ucTreeViewBereiche
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub trv1_NodeMouseClick(ByVal sender As Object, ByVal e As TreeNodeMouseClickEventArgs) Handles trvBereiche.NodeMouseClick
+    Private Sub trvBereiche_NodeMouseClick(ByVal sender As Object, ByVal e As TreeNodeMouseClickEventArgs) Handles trvBereiche.NodeMouseClick
         Try
             Dim tFMSNode As FmsNode = trvBereiche.GetNodeAt(e.X, e.Y)
             trvBereiche.SelectedNode = tFMSNode
@@ -331,10 +329,8 @@ Public Class ucTreeViewBereiche
                 RecursiveCount += SearchTree(Node, SearchText)
             End If
 
-            Dim ContainsVariable As Boolean = False
             ' Both sides are lowercased, so the comparison ignores case.
-            If Node.Text.ToLower Like SearchText.ToLower Then ContainsVariable = True
-            If ContainsVariable Then
+            If Node.Text.ToLower Like SearchText.ToLower Then
                 RecursiveCount += 1
                 If Node.IsExpanded = False Then Node.Expand()
 
@@ -446,7 +442,7 @@ Public Class ucTreeViewBereiche
 
             ' Needs a loaded root. With an empty tree, Nodes(0) throws and the error is shown.
             Dim FMSMain As FmsNode = trvBereiche.Nodes(0)
-            PrintRecursive(FMSMain)
+            MarkZugewieseneKnoten(FMSMain)
             trvBereiche.ExpandAll()
         Catch ex As Exception
             ShowError(GetType(FBereichEdit), "Fehler beim Laden der Zuweisungen " & vbNewLine & ex.Message, ex)
@@ -459,7 +455,7 @@ Public Class ucTreeViewBereiche
     ''' </summary>
     ''' <param name="n"></param>
     ''' <remarks></remarks>
-    Private Sub PrintRecursive(ByVal n As FmsNode)
+    Private Sub MarkZugewieseneKnoten(ByVal n As FmsNode)
         Dim d As FmsNode
         ' Starts with the children of the given node, so the root itself is never ticked or
         ' cleared.
@@ -471,7 +467,7 @@ Public Class ucTreeViewBereiche
             Else
                 d.Checked = False
             End If
-            PrintRecursive(d)
+            MarkZugewieseneKnoten(d)
         Next
 
     End Sub
@@ -505,7 +501,6 @@ Public Class ucTreeViewBereiche
     ''' <remarks></remarks>
     Private Sub BerichtToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles BerichtToolStripMenuItem.Click
         Try
-            Dim name As String = ""
             If trvBereiche.SelectedNode Is Nothing = False Then
                 Dim FMSChild As FmsNode = trvBereiche.SelectedNode
                 Dim qry As String = ""
