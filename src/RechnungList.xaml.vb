@@ -42,7 +42,7 @@ Public Class RechnungList
 	End Sub
 
 
-	Private Sub MainFunctions_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+	Private Sub RechnungList_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
 
 	End Sub
 
@@ -62,10 +62,6 @@ Public Class RechnungList
 
 		If cellOrColumnHeader Is Nothing Then
 			Return
-		End If
-
-		If TypeOf cellOrColumnHeader Is DataGridColumnHeader Then
-			Dim columnHeader As Primitives.DataGridColumnHeader = TryCast(cellOrColumnHeader, DataGridColumnHeader)
 		End If
 
 		' A double-click on a header does nothing further.
@@ -90,10 +86,9 @@ Public Class RechnungList
 
 		Try
 			If MsgBox("Wollen Sie die Rechnung(en) quittieren?", MsgBoxStyle.Information Or MsgBoxStyle.YesNo, "Rechnungsverwaltung") = vbYes Then
-				Dim DataRowView As IList = dgRechnungsliste.SelectedItems
 				' Only rows not yet acknowledged are collected as a list like 12,15. If none
 				' qualifies, an empty string is still passed on.
-				For Each rv As DataRowView In DataRowView
+				For Each rv As DataRowView In dgRechnungsliste.SelectedItems
 					If IsDBNull(rv("IsQuittiert")) Then
 						ids &= rv("AutoID") & ","
 					End If
@@ -111,8 +106,7 @@ Public Class RechnungList
 		Dim ids As String = ""
 		Try
 			If MsgBox("Wollen Sie die Quittierung aufheben?", MsgBoxStyle.Information Or MsgBoxStyle.YesNo, "Rechnungsverwaltung") = vbYes Then
-				Dim DataRowView As IList = dgRechnungsliste.SelectedItems
-				For Each rv As DataRowView In DataRowView
+				For Each rv As DataRowView In dgRechnungsliste.SelectedItems
 					' Only rows whose flag is true are collected. Nothing is passed in place of 1,
 					' which sets the flag to NULL.
 					If Not IsDBNull(rv("IsQuittiert")) AndAlso CBool(rv("IsQuittiert")) Then
@@ -598,10 +592,9 @@ where MIETER_ID = @MieterId"
 			LogHandler.LogError(GetType(RechnungList), "Fehler beim Sortieren", ex)
 		End Try
 	End Sub
-	Public Sub mnuSaveAnsicht_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles cmdSaveAnsicht.Click
+	Public Sub cmdSaveAnsicht_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles cmdSaveAnsicht.Click
 		Try
-			Dim dg As DataGrid = dgRechnungsliste
-			For Each dc As DataGridColumn In dg.Columns
+			For Each dc As DataGridColumn In dgRechnungsliste.Columns
 				' Only string headers are stored. Width and position are keyed by the header text
 				' and the current user.
 				If dc.Header IsNot Nothing AndAlso TypeOf dc.Header Is String Then
@@ -620,9 +613,8 @@ where MIETER_ID = @MieterId"
 	End Sub
 
     Private Sub TxtVorbuchNr_TextChanged(sender As Object, e As TextChangedEventArgs)
-        Dim VorbuchNr As String = Me.txtVorbuchNr.Text
 		' Every keystroke reloads the filtered list.
-		m_viewModel.m_VorbuchNr = VorbuchNr
+		m_viewModel.m_VorbuchNr = txtVorbuchNr.Text
 		m_viewModel.LoadFilteredList()
     End Sub
 End Class
