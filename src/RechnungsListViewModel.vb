@@ -16,21 +16,21 @@ Public Class RechnungsListViewModel
     Private m_ds As ISH.XMLStructure.ISHDataSource
     Private m_Rechnungsliste As DataView
     Private m_FilterRechnung As DataView
-    Private m_SelectedFilter As DataRowView
+    Private m_SelectedFilterRechnung As DataRowView
     Private m_FilterVorbuchnrJahr As DataView
     Private m_SelectedFilterVorbuchnrJahr As DataRowView
-    Private m_FilerLiegenschaft As DataView
+    Private m_FilterLiegenschaft As DataView
     Private m_SelectedFilterLiegenschaft As DataRowView
     Private m_PluginManager As ISH.PlugInLib.PlugInManager
-    Private m_FilerRechnungstyp As DataView
+    Private m_FilterRechnungstyp As DataView
     Private m_SelectedFilterRechnungstyp As DataRowView
-    Private m_FilerSatzart As DataView
+    Private m_FilterSatzart As DataView
     Private m_SelectedFilterSatzart As DataRowView
-    Private m_FilerInterneFirma As DataView
+    Private m_FilterInterneFirma As DataView
     Private m_SelectedFilterInterneFirma As DataRowView
     Private m_FilterFirmenName As DataView
     Private m_SelectedFilterFirmenname As DataRowView
-    Private m_FilerSofortmassnahmen As DataView
+    Private m_FilterSofortmassnahmen As DataView
     Private m_SelectedFilterSofortmassnahmen As DataRowView
     Private m_FilterQuittiert As DataView
     Private m_SelectedFilterQuittiert As DataRowView
@@ -79,10 +79,10 @@ Public Class RechnungsListViewModel
     ''' </summary>
     Public Property SelectedFilterRechnung() As DataRowView
         Get
-            Return m_SelectedFilter
+            Return m_SelectedFilterRechnung
         End Get
         Set(ByVal value As DataRowView)
-            m_SelectedFilter = value
+            m_SelectedFilterRechnung = value
             OnPropertyChanged("SelectedFilterRechnung")
             LoadFilteredList()
         End Set
@@ -112,10 +112,10 @@ Public Class RechnungsListViewModel
 
     Public Property FilterLiegenschaft() As DataView
         Get
-            Return m_FilerLiegenschaft
+            Return m_FilterLiegenschaft
         End Get
         Set(ByVal value As DataView)
-            m_FilerLiegenschaft = value
+            m_FilterLiegenschaft = value
             OnPropertyChanged("FilterLiegenschaft")
         End Set
     End Property
@@ -133,10 +133,10 @@ Public Class RechnungsListViewModel
 
     Public Property FilterRechnungstyp() As DataView
         Get
-            Return m_FilerRechnungstyp
+            Return m_FilterRechnungstyp
         End Get
         Set(ByVal value As DataView)
-            m_FilerRechnungstyp = value
+            m_FilterRechnungstyp = value
             OnPropertyChanged("FilterRechnungstyp")
         End Set
     End Property
@@ -154,10 +154,10 @@ Public Class RechnungsListViewModel
 
     Public Property FilterSatzart() As DataView
         Get
-            Return m_FilerSatzart
+            Return m_FilterSatzart
         End Get
         Set(ByVal value As DataView)
-            m_FilerSatzart = value
+            m_FilterSatzart = value
             OnPropertyChanged("FilterSatzart")
         End Set
     End Property
@@ -176,10 +176,10 @@ Public Class RechnungsListViewModel
 
     Public Property FilterInterneFirma() As DataView
         Get
-            Return m_FilerInterneFirma
+            Return m_FilterInterneFirma
         End Get
         Set(ByVal value As DataView)
-            m_FilerInterneFirma = value
+            m_FilterInterneFirma = value
             OnPropertyChanged("FilterInterneFirma")
         End Set
     End Property
@@ -220,10 +220,10 @@ Public Class RechnungsListViewModel
 
     Public Property FilterSofortmassnahmen() As DataView
         Get
-            Return m_FilerSofortmassnahmen
+            Return m_FilterSofortmassnahmen
         End Get
         Set(ByVal value As DataView)
-            m_FilerSofortmassnahmen = value
+            m_FilterSofortmassnahmen = value
             OnPropertyChanged("FilterSofortmassnahmen")
         End Set
     End Property
@@ -327,25 +327,25 @@ Public Class RechnungsListViewModel
                 FilterQuittiert = SelectedFilterQuittiert("Quittiert")
             End If
 
-            If m_SelectedFilter IsNot Nothing Then
+            If m_SelectedFilterRechnung IsNot Nothing Then
                 ' "wert" matches the rows built in LoadFilterRechnung: 1 and 2 select the type, 3
                 ' and 4 set the first flag (open), 5 and 6 set the second flag (closed), and -1
                 ' sets the third flag (all). Any other value leaves the previous list in place.
-                If m_SelectedFilter("wert") = 1 Then
+                If m_SelectedFilterRechnung("wert") = 1 Then
                     ' Baurechnung
                     Rechnungsliste = DBLayer.GetRechnungenByFilter(m_ds, VorbuchNrJahr, EnumRechnungstyp.Baurechnung, False, False, False, LiegenschaftFilter, RechnungstypFilter, FilterSatzartId, FirmenName, FilterSofortmassnahmen, FirmenID, FilterQuittiert, m_VorbuchNr)
-                ElseIf m_SelectedFilter("wert") = 2 Then
+                ElseIf m_SelectedFilterRechnung("wert") = 2 Then
                     ' Rechnung
                     Rechnungsliste = DBLayer.GetRechnungenByFilter(m_ds, VorbuchNrJahr, EnumRechnungstyp.Rechnung, False, False, False, LiegenschaftFilter, RechnungstypFilter, FilterSatzartId, FirmenName, FilterSofortmassnahmen, FirmenID, FilterQuittiert, m_VorbuchNr)
-                ElseIf m_SelectedFilter("wert") = 3 Then
+                ElseIf m_SelectedFilterRechnung("wert") = 3 Then
                     Rechnungsliste = DBLayer.GetRechnungenByFilter(m_ds, VorbuchNrJahr, EnumRechnungstyp.Baurechnung, True, False, False, LiegenschaftFilter, RechnungstypFilter, FilterSatzartId, FirmenName, FilterSofortmassnahmen, FirmenID, FilterQuittiert, m_VorbuchNr)
-                ElseIf m_SelectedFilter("wert") = 4 Then
+                ElseIf m_SelectedFilterRechnung("wert") = 4 Then
                     Rechnungsliste = DBLayer.GetRechnungenByFilter(m_ds, VorbuchNrJahr, EnumRechnungstyp.Rechnung, True, False, False, LiegenschaftFilter, RechnungstypFilter, FilterSatzartId, FirmenName, FilterSofortmassnahmen, FirmenID, FilterQuittiert, m_VorbuchNr)
-                ElseIf m_SelectedFilter("wert") = 5 Then
+                ElseIf m_SelectedFilterRechnung("wert") = 5 Then
                     Rechnungsliste = DBLayer.GetRechnungenByFilter(m_ds, VorbuchNrJahr, EnumRechnungstyp.Baurechnung, False, True, False, LiegenschaftFilter, RechnungstypFilter, FilterSatzartId, FirmenName, FilterSofortmassnahmen, FirmenID, FilterQuittiert, m_VorbuchNr)
-                ElseIf m_SelectedFilter("wert") = 6 Then
+                ElseIf m_SelectedFilterRechnung("wert") = 6 Then
                     Rechnungsliste = DBLayer.GetRechnungenByFilter(m_ds, VorbuchNrJahr, EnumRechnungstyp.Rechnung, False, True, False, LiegenschaftFilter, RechnungstypFilter, FilterSatzartId, FirmenName, FilterSofortmassnahmen, FirmenID, FilterQuittiert, m_VorbuchNr)
-                ElseIf m_SelectedFilter("wert") = -1 Then
+                ElseIf m_SelectedFilterRechnung("wert") = -1 Then
                     ' For "Alle" the type argument is still Baurechnung. Only the third flag
                     ' differs from case 1.
                     Rechnungsliste = DBLayer.GetRechnungenByFilter(m_ds, VorbuchNrJahr, EnumRechnungstyp.Baurechnung, False, False, True, LiegenschaftFilter, RechnungstypFilter, FilterSatzartId, FirmenName, FilterSofortmassnahmen, FirmenID, FilterQuittiert, m_VorbuchNr)
@@ -717,10 +717,9 @@ Public Class RechnungsListViewModel
     Private Sub OnBearbeitenRechnung(ByVal param As Object)
 
         Try
-            Dim selRow As Object = param
-            Dim tabName As Object = "Rechnungsnr.: " & selRow("Rechnungsnr")
+            Dim tabName As Object = "Rechnungsnr.: " & param("Rechnungsnr")
             If ISH.PropertyService.Get(Of String)("RKVView.Rechnungsverwaltung.ShowAlteMaske", "False") = "True" Then
-                Dim MF As New MainFunctions(m_ds, selRow, RechnungList.ModeEnumRechnung.Bearbeiten, m_secPolicy, m_PluginManager)
+                Dim MF As New MainFunctions(m_ds, param, RechnungList.ModeEnumRechnung.Bearbeiten, m_secPolicy, m_PluginManager)
                 tWin = New Window()
                 AddHandler MF.CloseWindow, AddressOf Me.CloseThis
                 tWin.Content = MF
@@ -732,11 +731,11 @@ Public Class RechnungsListViewModel
                 tWin.ShowDialog()
             Else
                 Dim bwin As New Window()
-                Dim DetailView As New RechnungDetail(m_ds, selRow, RechnungList.ModeEnumRechnung.Bearbeiten, m_secPolicy, m_PluginManager, bwin)
+                Dim DetailView As New RechnungDetail(m_ds, param, RechnungList.ModeEnumRechnung.Bearbeiten, m_secPolicy, m_PluginManager, bwin)
                 ' The header is extended only when both change fields are non-null. chdat goes
                 ' through FromX8Date before display.
-                If Not IsDBNull(selRow("letzteAenderungVon")) AndAlso Not IsDBNull(selRow("chdat")) Then
-                    tabName &= "                  letzte Änderung von " & selRow("letzteAenderungVon") & " am " & ISH.BLL.FMCommon.FromX8Date(selRow("chdat"))
+                If Not IsDBNull(param("letzteAenderungVon")) AndAlso Not IsDBNull(param("chdat")) Then
+                    tabName &= "                  letzte Änderung von " & param("letzteAenderungVon") & " am " & ISH.BLL.FMCommon.FromX8Date(param("chdat"))
                 End If
 
                 ' Closing the parent window raises the Closing handler below.
@@ -808,8 +807,7 @@ Public Class RechnungsListViewModel
         Try
             'Sicherheitsabfrage
             If MsgBox("Wollen Sie die Rechnung wirklich löschen?", vbQuestion + vbYesNo, "Rechnungsverwaltung") = MsgBoxResult.Yes Then
-                Dim selRow As Object = param
-                If DBLayer.DeleteRechnungByAutoID(m_ds, selRow) Then
+                If DBLayer.DeleteRechnungByAutoID(m_ds, param) Then
 
                     MsgBox("Löschen erfolgreich", vbInformation, "Rechnungsverwaltung")
                     LoadFilteredList()
