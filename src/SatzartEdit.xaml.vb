@@ -45,7 +45,7 @@ Public Class SatzartEdit
             ' Only '+' and '-' are offered. Index 0 makes '+' the default posting direction.
             cmbBuchungsart.Items.Add("+")
             cmbBuchungsart.Items.Add("-")
-            cmbBuchungsart.SelectedIndex = "0"
+            cmbBuchungsart.SelectedIndex = 0
 
         Catch ex As Exception
             LogError(GetType(SatzartEdit), "Fehler beim Laden der Satzart", ex)
@@ -72,11 +72,11 @@ Public Class SatzartEdit
         Try
             ' ID and text are both required. If either is empty, the click does nothing and shows
             ' no message.
-            If Not tbSatzartID.Text.ToString = String.Empty Then
-                If Not tbSatzartText.Text.ToString = String.Empty Then
+            If Not tbSatzartID.Text = String.Empty Then
+                If Not tbSatzartText.Text = String.Empty Then
                     Dim IUM As New ISH.BLL.InsertUpateManager(m_ds, "T_RV_SATZARTEN")
-                    IUM.AddDataParameter("Satzartid", tbSatzartID.Text.ToString)
-                    IUM.AddDataParameter("Satzarttext", tbSatzartText.Text.ToString)
+                    IUM.AddDataParameter("Satzartid", tbSatzartID.Text)
+                    IUM.AddDataParameter("Satzarttext", tbSatzartText.Text)
                     IUM.AddDataParameter("Buchungsart", cmbBuchungsart.Text)
                     IUM.PerformInsert()
 
