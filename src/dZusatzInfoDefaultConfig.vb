@@ -83,9 +83,7 @@ Public Class dZusatzInfoDefaultConfig
 
                 ' A header click arrives with RowIndex -1.
                 If e.RowIndex >= 0 Then
-                    Dim bl As Boolean = MsgBox("Sind Sie sicher das Sie diesen Eintrag löschen möchten?", MsgBoxStyle.YesNo + MsgBoxStyle.Question, "Rechnungsverwaltung") = MsgBoxResult.Yes
-
-                    If bl Then
+                    If MsgBox("Sind Sie sicher das Sie diesen Eintrag löschen möchten?", MsgBoxStyle.YesNo + MsgBoxStyle.Question, "Rechnungsverwaltung") = MsgBoxResult.Yes Then
                         ' An Added row is removed outright. An existing row is only marked
                         ' Deleted, so GetChanges still includes it for saving.
                         DirectCast(dgvDefaultInfo.Rows(e.RowIndex).DataBoundItem, DataRowView).Row.Delete()
@@ -112,14 +110,14 @@ Public Class dZusatzInfoDefaultConfig
     Private Function CanSave() As Boolean
         If m_ZusatzinfoDefault IsNot Nothing Then
 
-            For Each drv As DataRow In m_ZusatzinfoDefault.Rows
+            For Each dr As DataRow In m_ZusatzinfoDefault.Rows
                 ' Only Added and Modified rows are checked. Reading Item on a Deleted row would
                 ' throw.
-                If drv.RowState = DataRowState.Added OrElse drv.RowState = DataRowState.Modified Then
+                If dr.RowState = DataRowState.Added OrElse dr.RowState = DataRowState.Modified Then
 
                     ' IsDBNull is tested first so the string comparison never sees DBNull. A new
                     ' row from the add button fails here until Info is filled.
-                    If IsDBNull(drv.Item("Info")) OrElse drv.Item("Info") = "" OrElse drv.Item("Info") = String.Empty Then
+                    If IsDBNull(dr.Item("Info")) OrElse dr.Item("Info") = "" OrElse dr.Item("Info") = String.Empty Then
                         Return False
                     End If
                 End If
@@ -134,9 +132,7 @@ Public Class dZusatzInfoDefaultConfig
         Dim result As Boolean = False
         Try
             If CanSave() Then
-                Dim bl As Boolean = DBLayer.InsertUpdateRechnungZusatzInfoDefault(m_ds, m_ZusatzinfoDefault, m_SelectedRechnungsType)
-
-                If bl = True Then
+                If DBLayer.InsertUpdateRechnungZusatzInfoDefault(m_ds, m_ZusatzinfoDefault, m_SelectedRechnungsType) Then
                     ' Clears the row states so the unsaved-changes prompt no longer fires for
                     ' saved data.
                     m_ZusatzinfoDefault.AcceptChanges()
@@ -155,7 +151,7 @@ Public Class dZusatzInfoDefaultConfig
         Return result
     End Function
 
-    Private Function ZusatzinfoDefaulHasChanges() As Boolean
+    Private Function ZusatzinfoDefaultHasChanges() As Boolean
         If m_ZusatzinfoDefault IsNot Nothing Then
             Dim dt As DataTable = m_ZusatzinfoDefault.GetChanges
             ' GetChanges returns Nothing when there are no changes.
@@ -167,7 +163,7 @@ Public Class dZusatzInfoDefaultConfig
     End Function
 
     Private Function CanContinue() As Boolean
-        If ZusatzinfoDefaulHasChanges() Then
+        If ZusatzinfoDefaultHasChanges() Then
             If MsgBox($"Die Änderungen wurden noch nicht gespeichert!{vbNewLine}Möchten Sie speichern?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Rechnungsverwaltung") = MsgBoxResult.Yes Then
                 ' If the user answers Yes but validation or the database write fails, this returns
                 ' False and the switch or close is blocked. Answering No discards the edits,
