@@ -169,7 +169,7 @@ Public Class DBLayer
                 If row("AutoID") IsNot Nothing AndAlso Not IsDBNull(row("AutoID")) _
                     AndAlso row("auftragid") IsNot Nothing AndAlso Not IsDBNull(row("auftragid")) Then
 
-                    Dim sqlstring As Object
+                    Dim sqlstring As String
                     ' The existing link for this position is removed first, so each position has
                     ' at most one order link after saving. Here AutoID is the position row's own
                     ' key.
@@ -656,8 +656,7 @@ Public Class DBLayer
             ' appears once per link.
             sqlstring += "where rech.ispos = 1 and rech.parentid=" & AutoIDRechnung & vbNewLine
 
-            Dim dtTemp As DataTable = ds.RunQuery(sqlstring)
-            Return dtTemp
+            Return ds.RunQuery(sqlstring)
 
         Catch ex As Exception
             LogHandler.ShowError(GetType(DBLayer), "Fehler beim Auslesen der Positionen zu einer Rechnung " & vbNewLine & ex.Message, ex)
@@ -691,8 +690,7 @@ Public Class DBLayer
         Try
             Dim sqlstring As String
             sqlstring = "select *,SatzartID + ' / ' + Satzarttext + ' / ' + Buchungsart as SatzartDisplay from t_rv_satzarten order by satzartid"
-            Dim dtTemp As DataTable = ds.RunQuery(sqlstring)
-            Return dtTemp
+            Return ds.RunQuery(sqlstring)
         Catch ex As Exception
             LogHandler.LogError(GetType(DBLayer), "Fehler beim Auslesen der Satzarten", ex)
             Return Nothing
@@ -803,7 +801,6 @@ Public Class DBLayer
     Public Shared Function GetVorbuchnrJahrFilter(ByVal ds As ISHDataSource) As DataView
         Try
             Dim sqlstring As String
-            sqlstring = ""
             sqlstring = "Select distinct vorbuchnrjahr as VorbuchNrJahr from t_rv_rechnungen where ispos is null order by vorbuchnrjahr"
             Dim dtTemp As DataTable = ds.RunQuery(sqlstring)
             Dim dr As DataRow
@@ -822,7 +819,6 @@ Public Class DBLayer
     Public Shared Function GetRechnungstypen(ByVal ds As ISHDataSource) As DataView
         Try
             Dim sqlstring As String
-            sqlstring = ""
             sqlstring = "Select Rechnungstyp from t_rv_rechnungstypen order by rechnungstyp"
             Dim dtTemp As DataTable = ds.RunQuery(sqlstring)
             Dim dr As DataRow
@@ -841,7 +837,6 @@ Public Class DBLayer
     Public Shared Function GetInterneFirmen(ByVal ds As ISHDataSource) As DataView
         Try
             Dim sqlstring As String
-            sqlstring = ""
             sqlstring = "Select FirmaIntern from t_rv_firma_intern order by firmaintern "
             Dim dtTemp As DataTable = ds.RunQuery(sqlstring)
             Dim dr As DataRow
@@ -860,7 +855,6 @@ Public Class DBLayer
     Public Shared Function GetFirmenNamen(ByVal ds As ISHDataSource) As DataView
         Try
             Dim sqlstring As String
-            sqlstring = ""
             sqlstring = "Select distinct Firma.Firma as FirmaText,firma.autoid as FirmenID From  T_RV_RECHNUNGEN  rechn" & vbNewLine
             sqlstring += "Left join T_FIRMENVERWALTUNG Firma" & vbNewLine
             sqlstring += "On Firma.autoID = rechn.FirmenID" & vbNewLine
@@ -879,7 +873,6 @@ Public Class DBLayer
     Public Shared Function GetSatzarten(ByVal ds As ISHDataSource) As DataView
         Try
             Dim sqlstring As String
-            sqlstring = ""
             sqlstring = "Select SatzartID + ' / ' + SatzartText as SatzartText,SatzartID from t_rv_satzarten order by satzarttext"
             Dim dtTemp As DataTable = ds.RunQuery(sqlstring)
             Dim dr As DataRow
@@ -933,7 +926,6 @@ Public Class DBLayer
     Public Shared Function GetKostenarten(ByVal ds As ISHDataSource) As DataTable
         Try
             Dim sqlstring As String
-            sqlstring = ""
             sqlstring = "Select *,autoid as KostenartID from t_rv_kostenarten order by kostenart"
             Dim dtTemp As DataTable = ds.RunQuery(sqlstring)
             Dim dr As DataRow
@@ -953,8 +945,7 @@ Public Class DBLayer
         Try
             Dim sqlstring As String
             sqlstring = "select *, subkonto + ' - ' + subkontonr as SubkontoBeschreibung,autoid as SubkontoAutoid from T_RV_SUBKONTO order by SUBKONTO"
-            Dim dtTemp As DataTable = ds.RunQuery(sqlstring)
-            Return dtTemp
+            Return ds.RunQuery(sqlstring)
 
         Catch ex As Exception
             LogHandler.LogError(GetType(DBLayer), "Fehler beim Auslesen der Bereiche", ex)
@@ -970,8 +961,7 @@ Public Class DBLayer
             ' columns.
             sqlstring += "select parent.Kurztitel,parent.Auftragsnummer,pos.auftragsnummer as Positionsauftragsnummer,pos.kurztitel as Positionskurztitel,pos.id as PositionsID,parent.NummerIntern from atv_auftrag pos" & vbNewLine
             sqlstring += "left join atv_auftrag parent on pos.parentid = parent.id" & vbNewLine
-            Dim dtTemp As DataTable = ds.RunQuery(sqlstring)
-            Return dtTemp
+            Return ds.RunQuery(sqlstring)
 
         Catch ex As Exception
             LogHandler.LogError(GetType(DBLayer), "Fehler beim Auslesen der Positionen", ex)

@@ -12,9 +12,7 @@ Public Class DBLayerKonto
 			strSQL &= " from t_fm_konten konto " & vbNewLine
 			strSQL &= " order by konto.konto_name" & vbNewLine
 
-			Dim dt As DataTable = ds.RunQuery(strSQL)
-
-			Return dt
+			Return ds.RunQuery(strSQL)
 		Catch ex As Exception
 			LogHandler.LogError(GetType(DBLayerKonto), "Fehler beim Auslesen der Kontos", ex)
 			Return Nothing
@@ -82,9 +80,7 @@ Public Class DBLayerKonto
 		Try
 			Dim strSQL As String = "Select *  from t_fm_konten_bereich order by konto_bereich_name"
 
-			Dim dt As DataTable = ds.RunQuery(strSQL)
-
-			Return dt
+			Return ds.RunQuery(strSQL)
 		Catch ex As Exception
 			LogHandler.LogError(GetType(DBLayerKonto), "Fehler beim Auslesen der Bereiche", ex)
 			Return Nothing
@@ -95,9 +91,7 @@ Public Class DBLayerKonto
 		Try
 			Dim strSQL As String = "Select * From T_FM_KONTEN_BEREICH_ASSIGN Where konto_uid ='" & SqlText(KontoUID) & "'"
 
-			Dim dt As DataTable = ds.RunQuery(strSQL)
-
-			Return dt
+			Return ds.RunQuery(strSQL)
 		Catch ex As Exception
 			LogHandler.LogError(GetType(DBLayerKonto), "Fehler beim Auslesen der Zuweisungen", ex)
 			Return Nothing
