@@ -165,7 +165,6 @@ Public Class ucDataGrid
         Dim sFilter As String = txtFilter.Text
         Dim sQry As String = ""
         Dim sOr As String = ""
-        Dim sAnd As String = ""
 
         If sFilter <> "" Then
 
