@@ -103,33 +103,30 @@ Partial Public Class MainFunctions
             ' The name box is bound to data chosen here, so its target is refreshed after the
             ' selection changes.
             tbProjektname.UpdateLayout()
-            Dim objbindingExpression As BindingExpression = tbProjektname.GetBindingExpression(TextBox.TextProperty)
-            objbindingExpression.UpdateTarget()
+            tbProjektname.GetBindingExpression(TextBox.TextProperty).UpdateTarget()
         Catch ex As Exception
             ShowError(GetType(MainFunctions), "Fehler beim Wechseln der Projektnr " & vbCrLf & ex.Message, ex)
         End Try
 
     End Sub
 
-    Private Sub cbSatzart_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs) Handles cmbSatzart.SelectionChanged
+    Private Sub cmbSatzart_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs) Handles cmbSatzart.SelectionChanged
 
         Try
 
             tbSatzart.UpdateLayout()
-            Dim objbindingExpression As BindingExpression = tbSatzart.GetBindingExpression(TextBox.TextProperty)
-            objbindingExpression.UpdateTarget()
+            tbSatzart.GetBindingExpression(TextBox.TextProperty).UpdateTarget()
         Catch ex As Exception
             ShowError(GetType(MainFunctions), "Fehler beim Wechseln der Satzart " & vbCrLf & ex.Message, ex)
         End Try
     End Sub
 
-    Private Sub cbSymbol_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs) Handles cmbBereich.SelectionChanged
+    Private Sub cmbBereich_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs) Handles cmbBereich.SelectionChanged
 
         Try
 
             tbBereichtext.UpdateLayout()
-            Dim objbindingExpression As BindingExpression = tbBereichtext.GetBindingExpression(TextBox.TextProperty)
-            objbindingExpression.UpdateTarget()
+            tbBereichtext.GetBindingExpression(TextBox.TextProperty).UpdateTarget()
         Catch ex As Exception
             ShowError(GetType(MainFunctions), "Fehler beim Wechseln der Symbole " & vbCrLf & ex.Message, ex)
         End Try
@@ -193,7 +190,7 @@ Partial Public Class MainFunctions
         Try
 
             ' An empty or non-numeric rate is stored as 0.
-            If tbSkonto.Text.ToString = String.Empty Then
+            If tbSkonto.Text = String.Empty Then
                 m_ViewModel.LoadRechnung("Skonto") = 0
             Else
                 If IsNumeric(tbSkonto.Text) Then
@@ -214,8 +211,8 @@ Partial Public Class MainFunctions
         Try
             If IsNumeric(tbNettobetrag.Text) Then
                 If IsNumeric(tbMwst.Text) Then
-                    If tbNettobetrag.Text.ToString <> String.Empty Then
-                        If tbMwst.Text.ToString <> String.Empty Then
+                    If tbNettobetrag.Text <> String.Empty Then
+                        If tbMwst.Text <> String.Empty Then
                             ' E.g. net 100 at 19 % gives 119.00; the box shows two decimals while
                             ' the record gets the unrounded product.
                             tbBruttoBetrag.Text = FormatNumber(CDbl(tbNettobetrag.Text) * (1.0 + (CDbl(tbMwst.Text) / 100.0)), 2)
@@ -231,7 +228,7 @@ Partial Public Class MainFunctions
 
     Private Sub BerechnenSkontoBetrag()
         Try
-            If tbSkonto.Text.ToString <> String.Empty AndAlso tbNettobetrag.Text <> String.Empty AndAlso IsNumeric(tbNettobetrag.Text) AndAlso IsNumeric(tbSkonto.Text) Then
+            If tbSkonto.Text <> String.Empty AndAlso tbNettobetrag.Text <> String.Empty AndAlso IsNumeric(tbNettobetrag.Text) AndAlso IsNumeric(tbSkonto.Text) Then
                 ' Uses the rate stored by tbSkonto_TextChanged, not the text box, e.g. 1000 * 2 /
                 ' 100 = 20.00.
                 tbSkontoNetto.Text = FormatNumber(tbNettobetrag.Text * m_ViewModel.LoadRechnung("Skonto") / 100, 2)
@@ -250,7 +247,7 @@ Partial Public Class MainFunctions
 
             BerechnenBruttoBetrag()
 
-            If tbSkonto.Text.ToString <> String.Empty AndAlso tbBruttoBetrag.Text <> String.Empty AndAlso IsNumeric(tbBruttoBetrag.Text) AndAlso IsNumeric(tbSkonto.Text) Then
+            If tbSkonto.Text <> String.Empty AndAlso tbBruttoBetrag.Text <> String.Empty AndAlso IsNumeric(tbBruttoBetrag.Text) AndAlso IsNumeric(tbSkonto.Text) Then
                 ' Discount on the gross amount, e.g. 119.00 * 2 / 100 = 2.38.
                 tbSkontobetrag.Text = FormatNumber(tbBruttoBetrag.Text * tbSkonto.Text / 100, 2)
                 m_ViewModel.LoadRechnung("SkontoBruttoBetrag") = tbSkontobetrag.Text
@@ -274,7 +271,7 @@ Partial Public Class MainFunctions
                 If tbSkontobetrag.Text <> String.Empty Then
                     ' Amount to pay is gross minus discount, e.g. 119.00 - 2.38 = 116.62; the
                     ' texts are converted implicitly for the subtraction.
-                    tbAnweisungsbetrag.Text = CType(tbBruttoBetrag.Text, String) - CType(tbSkontobetrag.Text, String)
+                    tbAnweisungsbetrag.Text = tbBruttoBetrag.Text - tbSkontobetrag.Text
                     m_ViewModel.LoadRechnung("Anweisungsbetrag") = CDbl(tbBruttoBetrag.Text) - CDbl(tbSkontobetrag.Text)
                 Else
                     If tbBruttoBetrag.Text <> String.Empty Then
