@@ -62,7 +62,7 @@ Public Class RechnungDetail
         End Try
     End Sub
 
-    Private Sub MainFunctions_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub RechnungDetail_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Try
             If m_Status = RechnungList.ModeEnumRechnung.Bearbeiten Then
                 cmdSave.Content = "Speichern"
@@ -177,7 +177,7 @@ Public Class RechnungDetail
             ' (Nothing) box leaves the manually entered brutto untouched.
             If Not chkManuell.IsChecked Then
                 If IsNumeric(tbNettobetrag.Text) AndAlso IsNumeric(tbMwst.Text) _
-                    AndAlso tbNettobetrag.Text.ToString <> String.Empty AndAlso tbMwst.Text.ToString <> String.Empty _
+                    AndAlso tbNettobetrag.Text <> String.Empty AndAlso tbMwst.Text <> String.Empty _
                     Then
                     ' Example: Netto 100 and Mwst 20 give 100 * 1.20 = "120.00". The row gets the
                     ' unrounded Double, while the box shows the value rounded to 2 places.
@@ -200,7 +200,7 @@ Public Class RechnungDetail
 
         Try
             'Berechnet den Skonto-Nettobetrag aus dem Nettobetrag
-            If Not tbSkonto.Text.ToString = String.Empty AndAlso Not tbNettobetrag.Text = String.Empty _
+            If Not tbSkonto.Text = String.Empty AndAlso Not tbNettobetrag.Text = String.Empty _
                 AndAlso IsNumeric(tbNettobetrag.Text) AndAlso IsNumeric(tbSkonto.Text) Then
 
                 ' Example: Netto 100 and Skonto 2 give "2.00". The row stores this formatted text,
@@ -216,7 +216,7 @@ Public Class RechnungDetail
                 If Not IsNumeric(tbSkonto.Text) Then m_ViewModel.LoadRechnung.Item("Skonto") = DBNull.Value
             End If
             'Berechnet den Skontobetrag aus dem Bruttobetrag
-            If Not tbSkonto.Text.ToString = String.Empty AndAlso Not tbBruttoBetrag.Text = String.Empty _
+            If Not tbSkonto.Text = String.Empty AndAlso Not tbBruttoBetrag.Text = String.Empty _
                 AndAlso IsNumeric(tbBruttoBetrag.Text) AndAlso IsNumeric(tbSkonto.Text) Then
 
                 ' Example: Brutto 120 and Skonto 2 give "2.40".
