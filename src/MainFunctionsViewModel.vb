@@ -64,7 +64,7 @@ Partial Public Class MainFunctionsViewModel
     Private m_WID As Integer = 10
 
 
-    Private m_PluingManager As ISH.PlugInLib.PlugInManager
+    Private m_PluginManager As ISH.PlugInLib.PlugInManager
 
     Private m_SecPolicyZusatzinfoDefault As ISHPlugIn.LROOESecurityPolicy
     Public Const ProvidedNameRechnungsverwaltungAddDefaultInformation As String = "Rechnungsverwaltung_AddDefaultInformation"
@@ -448,11 +448,11 @@ Partial Public Class MainFunctionsViewModel
 #Region "Konstruktor"
 
 
-    Public Sub New(ds As ISHDataSource, Rechnung As DataRowView, status As RechnungList.ModeEnumRechnung, secPolicy As Secure.Interface.ISecurityPolicy, pluingmanager As ISH.PlugInLib.PlugInManager)
+    Public Sub New(ds As ISHDataSource, Rechnung As DataRowView, status As RechnungList.ModeEnumRechnung, secPolicy As Secure.Interface.ISecurityPolicy, pluginmanager As ISH.PlugInLib.PlugInManager)
         m_ds = ds
         m_Status = status
         m_secPolicy = secPolicy
-        m_PluingManager = pluingmanager
+        m_PluginManager = pluginmanager
 
         m_PersonauswahlCommand = New DelegateCommand(Of Object)(AddressOf OnPersonauswahl, AddressOf OnCanPersonauswahl)
         ' Field initializers run before this body, so this replaces the initialized cancel
@@ -513,7 +513,7 @@ Partial Public Class MainFunctionsViewModel
             ' its setter, which fills the default additional info for the chosen type into
             ' Zustatzinfos. When no default type matches, the first type in the list is stored
             ' in the row without being selected, so no defaults are loaded.
-            SelectDefaultRechnugsTyp()
+            SelectDefaultRechnungsTyp()
             If SelectedRechnungstyp Is Nothing Then
                 LoadRechnung.Item("Rechnungstyp") = SelectRechnungstypen(0).Item("Autoid")
             Else
@@ -620,9 +620,7 @@ Partial Public Class MainFunctionsViewModel
     Private Sub LoadRechnungstypen()
         Try
 
-            Dim tbl As DataView = DBLayer.GetAlleRechnungstypen(m_ds)
-
-            SelectRechnungstypen = tbl
+            SelectRechnungstypen = DBLayer.GetAlleRechnungstypen(m_ds)
 
         Catch ex As Exception
             ISH.LogHandler.LogError(GetType(MainFunctionsViewModel), "Fehler", ex)
@@ -793,8 +791,7 @@ Partial Public Class MainFunctionsViewModel
     Private Sub LoadKostenart()
         Try
 
-            Dim tbl As New DataTable
-            tbl = DBLayer.GetKostenarten(m_ds)
+            Dim tbl As DataTable = DBLayer.GetKostenarten(m_ds)
 
             SelectKostenart = tbl.DefaultView
         Catch ex As Exception
@@ -827,7 +824,7 @@ Partial Public Class MainFunctionsViewModel
     ''' The configured type name is compared case-insensitively with RechnungsTyp. An empty
     ''' setting or no match leaves no type selected.
     ''' </summary>
-    Private Sub SelectDefaultRechnugsTyp()
+    Private Sub SelectDefaultRechnungsTyp()
         Try
 
 
@@ -864,7 +861,6 @@ Partial Public Class MainFunctionsViewModel
         Try
             If CType(param, MainFunctionsViewModel).m_selectedProjektNR IsNot Nothing Then
                 If CType(param, MainFunctionsViewModel).m_selectedProjektNR.Row.ItemArray(0) = String.Empty Then
-                    m_LoadRechnung("projektnr") = CType(param, MainFunctionsViewModel).m_selectedProjektNR.Row.ItemArray(0)
                     m_LoadRechnung("projektnr") = CType(param, MainFunctionsViewModel).m_selectedProjektNR.Row.ItemArray(0)
                 End If
             End If
@@ -980,7 +976,7 @@ Partial Public Class MainFunctionsViewModel
         If Not IsDBNull(LoadRechnung.Row("autoid")) Then
             m_Rechnungsnr = LoadRechnung.Row("RechnungsNr")
 
-            Dim tDoc As New ISH.BLL.LROOE.FDoc(m_ds, m_PluingManager, m_CatID, m_WID, LoadRechnung.Row("autoid"), m_secPolicy.AllowWrite, ISH.PropertyService.Get("RKVView.Rechnungsverwaltung.DokumentenUpload", "d:\Temp"))
+            Dim tDoc As New ISH.BLL.LROOE.FDoc(m_ds, m_PluginManager, m_CatID, m_WID, LoadRechnung.Row("autoid"), m_secPolicy.AllowWrite, ISH.PropertyService.Get("RKVView.Rechnungsverwaltung.DokumentenUpload", "d:\Temp"))
             tDoc.DocServerPath = ISH.PropertyService.Get("RKVView.Documents.DocServerPath", "L:\RKVView_Dokumente")
             tDoc.DocServerVerifyPath = ISH.PropertyService.Get("RKVView.Documents.DocServerVerifyPath", "L:\RKVView_Dokumente\Verify")
             tDoc.DocServerTimeOut = ISH.PropertyService.Get("RKVView.Documents.Timeout", 120)
@@ -1024,14 +1020,14 @@ Partial Public Class MainFunctionsViewModel
     Private Sub OrdnerDurchsuchen(dir1 As DirectoryInfo)
         Try
 
-            Dim allDir() As String = Directory.GetFiles(dir1.FullName)
+            Dim dateien() As String = Directory.GetFiles(dir1.FullName)
 
-            For Each singleDir As String In allDir
-                Dim info As String = Path.GetFileName(singleDir)
+            For Each datei As String In dateien
+                Dim info As String = Path.GetFileName(datei)
                 ' An invoice number containing "_" splits into more than three parts and never
                 ' matches. The comparison is exact and case-sensitive, and every matching file
                 ' in the folder is opened.
-                Dim str() As String = info.ToString.Split(CChar("_"))
+                Dim str() As String = info.Split("_"c)
 
 #Region "Rechnungsformat"
                 'rechnnungsnr allgemein Rechnungsformat '11-13_Rechnungsnr_RKV.pdf 3:--> 
@@ -1041,7 +1037,7 @@ Partial Public Class MainFunctionsViewModel
                         Dim prozess As New Process
                         ' With only a file name set, Process.Start opens the file with the
                         ' program associated with its type.
-                        prozess.StartInfo.FileName = singleDir
+                        prozess.StartInfo.FileName = datei
                         prozess.Start()
                         m_RechnungGeoeffnet = True
                     End If
@@ -1318,10 +1314,6 @@ Partial Public Class MainFunctionsViewModel
 
     Private Sub m_LoadRechnung_PropertyChanged(sender As Object, e As PropertyChangedEventArgs) Handles m_LoadRechnung.PropertyChanged
         Try
-            If e.PropertyName = "Bauschaden" Then
-                Dim tText As String = ""
-            End If
-
             If e.PropertyName = "ProjektNr" Then
                 ' DBNull becomes "", which LoadBereicheProjektstammdaten then replaces with
                 ' the invoice's own project number.
@@ -1343,8 +1335,6 @@ Partial Public Class MainFunctionsViewModel
     ''' </summary>
     Private Function ValidateRechnung(tRechnung As DataRowView) As Boolean
         Try
-
-            Dim tDAtarow As DataRow = tRechnung.Row
 
             If Not IsDBNull(tRechnung("Rechnungsnr")) AndAlso tRechnung("Rechnungsnr") <> String.Empty Then
                 If m_Status = RechnungList.ModeEnumRechnung.Neu Or m_Copy = True Then
@@ -1428,7 +1418,7 @@ Partial Public Class MainFunctionsViewModel
 
             ' -1 is the blank entry added by InsertLeerzeileToDatatable, so it counts as no
             ' selection.
-            If tRechnung("Rechnungstyp") = 1 Then
+            If tRechnung("Rechnungstyp") = EnumRechnungstyp.Baurechnung Then
                 'Bei Baurechnung muss Satzart ausgewählt sein
                 If IsNumeric(tRechnung("SatzartId")) AndAlso tRechnung("SatzartId") <> -1 Then
 
