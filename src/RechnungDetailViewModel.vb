@@ -61,7 +61,7 @@ Partial Public Class RechnungDetailViewModel
     Private WithEvents m_LoadRechnung As DataRowView
     Private m_CatID As Integer = 2060
     Private m_WID As Integer = 10
-    Private m_PluingManager As PlugInManager
+    Private m_PluginManager As PlugInManager
     Private m_SecPolicyZusatzinfoDefault As ISHPlugIn.LROOESecurityPolicy
     Public Const ProvidedNameRechnungsverwaltungAddDefaultInformation As String = "Rechnungsverwaltung_AddDefaultInformation"
     Private m_PosSumText As String = "Summe Pos.:"
@@ -94,11 +94,11 @@ Partial Public Class RechnungDetailViewModel
                 ' a second time.
                 m_LoadRechnung("ProjektNr") = value("ProjektNr")
                 LoadBereicheProjektstammdaten(CStr(value("ProjektNr")))
-                Dim ProjektdatenDatatable = DBLayer.GetProjektInfoByProjektnr(m_ds, CStr(m_selectedProjektNR("ProjektNr")))
-                If ProjektdatenDatatable Is Nothing Then
+                Dim Projektdaten = DBLayer.GetProjektInfoByProjektnr(m_ds, CStr(m_selectedProjektNR("ProjektNr")))
+                If Projektdaten Is Nothing Then
                     LoadRechnung("Projektname") = ""
                 Else
-                    LoadRechnung("Projektname") = ProjektdatenDatatable.Item("Projektname").ToString
+                    LoadRechnung("Projektname") = Projektdaten.Item("Projektname").ToString
                 End If
                 OnPropertyChanged("LoadRechnung")
             End If
@@ -356,12 +356,12 @@ Partial Public Class RechnungDetailViewModel
             ' Copies the area symbol into the invoice and looks up its description for that
             ' project. No match gives an empty Bereichtext.
             If m_SelectedBereich IsNot Nothing Then
-                Dim z As DataRow
-                z = DBLayer.GetBereichsBeschreibungByID(m_ds, CStr(m_SelectedBereich("Symbol")), value("projektnr").ToString)
-                If z Is Nothing Then
+                Dim tBereich As DataRow
+                tBereich = DBLayer.GetBereichsBeschreibungByID(m_ds, CStr(m_SelectedBereich("Symbol")), value("projektnr").ToString)
+                If tBereich Is Nothing Then
                     LoadRechnung("Bereichtext") = ""
                 Else
-                    LoadRechnung("Bereichtext") = z.Item("Beschreibung").ToString
+                    LoadRechnung("Bereichtext") = tBereich.Item("Beschreibung").ToString
                 End If
                 m_LoadRechnung("Bereich") = m_SelectedBereich("Symbol")
                 OnPropertyChanged("LoadRechnung")
@@ -417,7 +417,7 @@ Partial Public Class RechnungDetailViewModel
     ''' <summary>
     ''' Constructor
     ''' </summary>
-    Public Sub New(ByVal ds As ISHDataSource, ByVal Rechnung As DataRowView, ByVal status As RechnungList.ModeEnumRechnung, ByVal secPolicy As ISecurityPolicy, ByVal pluingmanager As PlugInManager, ByVal twin As Window)
+    Public Sub New(ByVal ds As ISHDataSource, ByVal Rechnung As DataRowView, ByVal status As RechnungList.ModeEnumRechnung, ByVal secPolicy As ISecurityPolicy, ByVal pluginmanager As PlugInManager, ByVal twin As Window)
 
         m_CommandCancel = New Prism.Commands.DelegateCommand(Of Object)(AddressOf OnCancel)
         m_CommandAbschliessen = New Prism.Commands.DelegateCommand(Of Object)(AddressOf OnAbschliessen, AddressOf OnCanAbschliessen)
@@ -425,7 +425,7 @@ Partial Public Class RechnungDetailViewModel
         m_ds = ds
         m_Status = status
         m_secPolicy = secPolicy
-        m_PluingManager = pluingmanager
+        m_PluginManager = pluginmanager
         m_twin = twin
 
         m_PersonauswahlCommand = New Prism.Commands.DelegateCommand(Of Object)(AddressOf OnPersonauswahl, AddressOf OnCanPersonauswahl)
@@ -450,7 +450,7 @@ Partial Public Class RechnungDetailViewModel
         m_SecPolicyZusatzinfoDefault = ISHPlugIn.LROOESecurityProvider.GetInheritedSecPolicy(ProvidedNameRechnungsverwaltungAddDefaultInformation)
         ' Registers m_CatID and m_WID with FMDocuments each time the screen opens. The same IDs
         ' key the document form in OnRechnungAnzeigen.
-        ISH.BLL.FMDocuments.CreateCategory(m_ds, CType(m_CatID, String), "Rechnungsverwaltung", "RECHNUNGSVERWALTUNG", "Rechnungsverwaltung")
+        ISH.BLL.FMDocuments.CreateCategory(m_ds, m_CatID, "Rechnungsverwaltung", "RECHNUNGSVERWALTUNG", "Rechnungsverwaltung")
         ISH.BLL.FMDocuments.CreateWord(m_ds, m_CatID, m_WID, "RECHNUNGSVERWALTUNG")
 
         LoadProjektnr()
@@ -492,7 +492,7 @@ Partial Public Class RechnungDetailViewModel
         If m_Status = RechnungList.ModeEnumRechnung.Neu Then
             ' Setting SelectedRechnungstyp here already runs UpdateZusatzInfoByRechnungsType,
             ' because m_AllowUpdate is True.
-            SelectDefaultRechnugsTyp()
+            SelectDefaultRechnungsTyp()
             If SelectedRechnungstyp Is Nothing Then
                 ' If no configured default matches, the first type in the list is used.
                 LoadRechnung("Rechnungstyp") = SelectRechnungstypen(0)("Autoid")
@@ -732,8 +732,7 @@ Partial Public Class RechnungDetailViewModel
     End Sub
     Private Sub LoadKostenart()
         Try
-            Dim Datatable As New DataTable
-            Datatable = DBLayer.GetKostenarten(m_ds)
+            Dim Datatable As DataTable = DBLayer.GetKostenarten(m_ds)
             SelectKostenart = Datatable.DefaultView
         Catch ex As Exception
             LogHandler.LogError(GetType(RechnungDetailViewModel), "Fehler", ex)
@@ -813,46 +812,46 @@ Partial Public Class RechnungDetailViewModel
         If m_RejectEvent = False Then
             m_RejectEvent = True
             Dim cntNetto As String = "nettobetrag"
-            Dim cntMwSt As String = "bruttobetrag"
-            Dim cntWert As String = "mwst"
+            Dim cntBrutto As String = "bruttobetrag"
+            Dim cntMwSt As String = "mwst"
             Try
                 Dim vNetto As Decimal = 0
                 Dim vBrutto As Decimal = 0
                 Dim vMwSt As Decimal = 0
-                Dim Feha As Boolean = True
+                Dim gueltig As Boolean = True
                 ' The edited column's value comes from e.ProposedValue. The other two are read
                 ' from the row, and DBNull leaves them at 0.
                 If Not e.Column.ColumnName.ToLower = cntNetto Then
                     If Not IsDBNull(e.Row(cntNetto)) Then
-                        Feha = Decimal.TryParse(e.Row(cntNetto), vNetto)
+                        gueltig = Decimal.TryParse(e.Row(cntNetto), vNetto)
                     End If
                 Else
-                    Feha = Decimal.TryParse(e.ProposedValue.ToString, vNetto)
+                    gueltig = Decimal.TryParse(e.ProposedValue.ToString, vNetto)
                 End If
 
+                If Not e.Column.ColumnName.ToLower = cntBrutto Then
+                    If Not IsDBNull(e.Row(cntBrutto)) Then
+                        gueltig = Decimal.TryParse(e.Row(cntBrutto), vBrutto)
+                    End If
+                Else
+                    gueltig = Decimal.TryParse(e.ProposedValue.ToString, vBrutto)
+                End If
                 If Not e.Column.ColumnName.ToLower = cntMwSt Then
                     If Not IsDBNull(e.Row(cntMwSt)) Then
-                        Feha = Decimal.TryParse(e.Row(cntMwSt), vBrutto)
+                        gueltig = Decimal.TryParse(e.Row(cntMwSt), vMwSt)
                     End If
                 Else
-                    Feha = Decimal.TryParse(e.ProposedValue.ToString, vBrutto)
-                End If
-                If Not e.Column.ColumnName.ToLower = cntWert Then
-                    If Not IsDBNull(e.Row(cntWert)) Then
-                        Feha = Decimal.TryParse(e.Row(cntWert), vMwSt)
-                    End If
-                Else
-                    Feha = Decimal.TryParse(e.ProposedValue.ToString, vMwSt)
+                    gueltig = Decimal.TryParse(e.ProposedValue.ToString, vMwSt)
                 End If
 
-                If Feha Then
+                If gueltig Then
                     Select Case e.Column.ColumnName.ToLower
-                        Case cntNetto, cntWert
+                        Case cntNetto, cntMwSt
                             ' Net or rate changed, so gross is net × (1 + rate / 100), rounded to
                             ' 2 places. Net 100 at rate 19 gives 119.00; with no rate set, gross
                             ' equals net.
-                            e.Row(cntMwSt) = Math.Round(vNetto * (1 + vMwSt / 100), 2)
-                        Case cntMwSt
+                            e.Row(cntBrutto) = Math.Round(vNetto * (1 + vMwSt / 100), 2)
+                        Case cntBrutto
                             ' Gross changed, so net is worked back from it. Gross 119 at rate 19
                             ' gives 100.00. A rate of -100 divides by zero and ends in the catch
                             ' below without changing the row.
@@ -883,9 +882,8 @@ Partial Public Class RechnungDetailViewModel
     ''' </summary>
     Private Sub CheckRechnungPosSummenComparedToField()
         Dim cntNetto As String = "nettobetrag"
-        Dim cntMwSt As String = "bruttobetrag"
-        Dim cntWert As String = "mwst"
-        Dim value, value1, value2, value3 As Decimal
+        Dim cntBrutto As String = "bruttobetrag"
+        Dim summeNetto, summeBrutto, rechnungBrutto, rechnungNetto As Decimal
         Dim temp As Decimal = 0
         ' DBNull and unparsable amounts add nothing to the sums.
         For Each memRow In m_RechPos.Table.Rows
@@ -894,46 +892,43 @@ Partial Public Class RechnungDetailViewModel
             temp = 0
             If Not IsDBNull(memRow(cntNetto)) Then
                 If Decimal.TryParse(memRow(cntNetto), temp) Then
-                    value = value + temp
+                    summeNetto = summeNetto + temp
                 End If
             End If
             temp = 0
-            If Not IsDBNull(memRow(cntMwSt)) Then
-                If Decimal.TryParse(memRow(cntMwSt), temp) Then
-                    value1 = value1 + temp
+            If Not IsDBNull(memRow(cntBrutto)) Then
+                If Decimal.TryParse(memRow(cntBrutto), temp) Then
+                    summeBrutto = summeBrutto + temp
                 End If
             End If
         Next
-        Dim truec, truei As Boolean
-        truec = True
-        truei = True
-        ' An empty header net parses as failed and leaves value3 at 0, so it is compared as 0.
-        truec = Decimal.TryParse(LoadRechnung(cntNetto).ToString, value3)
-        If Not IsDBNull(LoadRechnung(cntMwSt)) Then
-            truei = Decimal.TryParse(LoadRechnung(cntMwSt), value2)
+        ' An empty header net parses as failed and leaves rechnungNetto at 0, so it is compared as 0.
+        Decimal.TryParse(LoadRechnung(cntNetto).ToString, rechnungNetto)
+        If Not IsDBNull(LoadRechnung(cntBrutto)) Then
+            Decimal.TryParse(LoadRechnung(cntBrutto), rechnungBrutto)
         End If
-        value = Math.Round(value, 2)
-        value1 = Math.Round(value1, 2)
-        value3 = Math.Round(value3, 2)
-        value2 = Math.Round(value2, 2)
+        summeNetto = Math.Round(summeNetto, 2)
+        summeBrutto = Math.Round(summeBrutto, 2)
+        rechnungNetto = Math.Round(rechnungNetto, 2)
+        rechnungBrutto = Math.Round(rechnungBrutto, 2)
 
         ' Kept for the Nettobetrag handler, which adds a balancing position for the part of the
         ' header net not yet covered by positions.
-        m_SummeNettoPos = value
+        m_SummeNettoPos = summeNetto
 
         CheckRechnungPosSummenComparedToFieldVisible = Visibility.Hidden
         ' Tolerance example: 4 positions allow 0.04. A header net of 100.00 against a position sum
         ' of 99.97 differs by 0.03 and stays hidden; 99.95 shows the marker.
-        If Math.Abs(value3 - value) > m_RechPos.Count / 100 Then
+        If Math.Abs(rechnungNetto - summeNetto) > m_RechPos.Count / 100 Then
             CheckRechnungPosSummenComparedToFieldVisible = Visibility.Visible
         End If
-        If Math.Abs(value2 - value1) > m_RechPos.Count / 100 Then
+        If Math.Abs(rechnungBrutto - summeBrutto) > m_RechPos.Count / 100 Then
             CheckRechnungPosSummenComparedToFieldVisible = Visibility.Visible
         End If
         OnPropertyChanged("CheckRechnungPosSummenComparedToFieldVisible")
         ' N2 formats with two decimals and the current culture's separators, for example "Summe:
         ' 1.234,50 | 1.469,06" under a German culture.
-        m_PosSumText = String.Format("Summe: {0} | {1}", value.ToString("N2"), value1.ToString("N2"))
+        m_PosSumText = String.Format("Summe: {0} | {1}", summeNetto.ToString("N2"), summeBrutto.ToString("N2"))
         OnPropertyChanged("PosSumText")
     End Sub
 
@@ -942,7 +937,7 @@ Partial Public Class RechnungDetailViewModel
     ''' RKVView.Rechnungsverwaltung.DefaultRechnungsTyp, matched without regard to case. An empty
     ''' setting selects nothing.
     ''' </summary>
-    Private Sub SelectDefaultRechnugsTyp()
+    Private Sub SelectDefaultRechnungsTyp()
         Try
             Dim DefaultRechnungstype = ISH.PropertyService.Get(Of String)("RKVView.Rechnungsverwaltung.DefaultRechnungsTyp", "")
             If DefaultRechnungstype = "" Then Return
@@ -989,8 +984,6 @@ Partial Public Class RechnungDetailViewModel
     Private Sub OnSave(ByVal param As Object)
         Try
             If DirectCast(param, RechnungDetailViewModel).m_selectedProjektNR IsNot Nothing AndAlso DirectCast(param, RechnungDetailViewModel).m_selectedProjektNR.Row.ItemArray(0) = String.Empty Then
-                m_LoadRechnung("projektnr") = DirectCast(param, RechnungDetailViewModel).m_selectedProjektNR.Row.ItemArray(0)
-
                 m_LoadRechnung("projektnr") = DirectCast(param, RechnungDetailViewModel).m_selectedProjektNR.Row.ItemArray(0)
             End If
             Dim returnValue As Boolean = False
@@ -1060,7 +1053,7 @@ Partial Public Class RechnungDetailViewModel
             ' m_Copy decides whether OnSave inserts a new row. It is cleared here and set by
             ' OnCanCopy, and both commands call OnSave.
             m_Copy = False
-            If IsAlllowedToWrite() = True Then
+            If IsAllowedToWrite() = True Then
                 If param IsNot Nothing Then
                     If ValidateRechnung(m_LoadRechnung) = False Then
                         Return False
@@ -1082,7 +1075,7 @@ Partial Public Class RechnungDetailViewModel
     Private Function OnCanCopy(ByVal param As Object) As Boolean
         Try
             m_Copy = True
-            If IsAlllowedToWrite() = True Then
+            If IsAllowedToWrite() = True Then
                 If param IsNot Nothing Then
                     If ValidateRechnung(m_LoadRechnung) = False Then
                         Return False
@@ -1114,13 +1107,13 @@ Partial Public Class RechnungDetailViewModel
 
         If Not IsDBNull(LoadRechnung.Row("autoid")) Then
             m_Rechnungsnr = LoadRechnung.Row("RechnungsNr")
-            Dim frm As New LROOE.FDoc(m_ds, m_PluingManager, m_CatID, m_WID, LoadRechnung.Row("autoid"), IsAlllowedToWrite(), ISH.PropertyService.Get(Of String)("RKVView.Rechnungsverwaltung.DokumentenUpload", "d:\Temp"))
+            Dim frm As New LROOE.FDoc(m_ds, m_PluginManager, m_CatID, m_WID, LoadRechnung.Row("autoid"), IsAllowedToWrite(), ISH.PropertyService.Get(Of String)("RKVView.Rechnungsverwaltung.DokumentenUpload", "d:\Temp"))
             frm.DocServerPath = ISH.PropertyService.Get(Of String)("RKVView.Documents.DocServerPath", "L:\RKVView_Dokumente")
             frm.DocServerVerifyPath = ISH.PropertyService.Get(Of String)("RKVView.Documents.DocServerVerifyPath", "L:\RKVView_Dokumente\Verify")
             frm.DocServerTimeOut = ISH.PropertyService.Get(Of Integer)("RKVView.Documents.Timeout", 120)
             frm.DocServerUse = ISH.PropertyService.Get(Of Boolean)("RKVView.Documents.UseDocServer", True)
-            frm.ShowAddLink = IsAlllowedToWrite()
-            frm.ShowEntfernenColumn = IsAlllowedToWrite()
+            frm.ShowAddLink = IsAllowedToWrite()
+            frm.ShowEntfernenColumn = IsAllowedToWrite()
             frm.ShowDialog()
             frm.Dispose()
             frm = Nothing
@@ -1137,9 +1130,9 @@ Partial Public Class RechnungDetailViewModel
     Private Sub DirSearch(dirinfo As IO.DirectoryInfo)
         Try
             Dim sdirinfo() As IO.DirectoryInfo = dirinfo.GetDirectories()
-            For Each link As IO.DirectoryInfo In sdirinfo
-                OrdnerDurchsuchen(link)
-                DirSearch(link)
+            For Each subDir As IO.DirectoryInfo In sdirinfo
+                OrdnerDurchsuchen(subDir)
+                DirSearch(subDir)
             Next
         Catch ex As Exception
             LogHandler.LogError(GetType(RechnungDetailViewModel), "Fehler beim Durchsuchen der Verzeichnisse", ex)
@@ -1156,7 +1149,7 @@ Partial Public Class RechnungDetailViewModel
             strDateien = IO.Directory.GetFiles(dir1.FullName)
             For Each strdatei As String In strDateien
                 Dim sDateiname As String = System.IO.Path.GetFileName(strdatei)
-                Dim tDateiname() As String = sDateiname.ToString.Split("_")
+                Dim tDateiname() As String = sDateiname.Split("_"c)
                 If tDateiname.Length = 3 Then
                     Dim tempNAme As String = tDateiname(1)
                     If tempNAme = m_Rechnungsnr Then
@@ -1183,15 +1176,13 @@ Partial Public Class RechnungDetailViewModel
         End Get
     End Property
     Private Sub OnPersonauswahl(ByVal param As Object)
-        Dim ShowDialog As BLL.Persons.PersonSelector
-        Dim strPNR As String
+        Dim selector As BLL.Persons.PersonSelector
 
         ' The selector takes PNRs separated by ";". The result has its ";" stripped to store a
         ' single PNR.
-        ShowDialog = New BLL.Persons.PersonSelector(m_pnr + ";", 1, m_ds, BLL.Persons.PersonSelector.FormContent.PNR_Single, BLL.Persons.PersonSelector.FormInitialState.Default, BLL.Persons.PersonSelector.ExternalActions.Standard, Nothing)
-        If ShowDialog.ShowSelector(Nothing) = DialogResult.OK Then
-            strPNR = ShowDialog.PNRs.Replace(";", "")
-            LoadRechnung("Sachbearbeiter") = strPNR
+        selector = New BLL.Persons.PersonSelector(m_pnr + ";", 1, m_ds, BLL.Persons.PersonSelector.FormContent.PNR_Single, BLL.Persons.PersonSelector.FormInitialState.Default, BLL.Persons.PersonSelector.ExternalActions.Standard, Nothing)
+        If selector.ShowSelector(Nothing) = DialogResult.OK Then
+            LoadRechnung("Sachbearbeiter") = selector.PNRs.Replace(";", "")
 
             ' param must be the bound TextBox. This forces it to re-read the new clerk.
             param.GetBindingExpression(System.Windows.Controls.TextBox.TextProperty).UpdateTarget()
@@ -1276,7 +1267,7 @@ Partial Public Class RechnungDetailViewModel
     Private Function OnCanAbschliessen(ByVal param As Object) As Boolean
         Try
             m_Copy = False
-            If IsAlllowedToWrite() = True Then
+            If IsAllowedToWrite() = True Then
                 If param IsNot Nothing Then
                     If ValidateRechnung(m_LoadRechnung) = False Then
                         Return False
@@ -1319,7 +1310,7 @@ Partial Public Class RechnungDetailViewModel
         End Try
     End Sub
     Private Function OnCanDeleteZusatzInfo(ByVal param As Object) As Boolean
-        If IsAlllowedToWrite() = True Then
+        If IsAllowedToWrite() = True Then
             Return True
         Else
             Return False
@@ -1346,7 +1337,7 @@ Partial Public Class RechnungDetailViewModel
         End Try
     End Sub
     Private Function OnCanNewProjektNrCommand(ByVal param As Object) As Boolean
-        If IsAlllowedToWrite() = True Then
+        If IsAllowedToWrite() = True Then
             Return True
         Else
             Return False
@@ -1378,12 +1369,12 @@ Partial Public Class RechnungDetailViewModel
             Try
 
                 If param IsNot Nothing AndAlso TypeOf param Is System.Windows.Controls.DataGrid Then
-                    Dim LiegenschaftsAuswahlDataGrid As System.Windows.Controls.DataGrid = param
+                    Dim grid As System.Windows.Controls.DataGrid = param
                     For index = 0 To Zustatzinfos.Count - 1
                         If Zustatzinfos(index).Row Is neueZeile Then
-                            LiegenschaftsAuswahlDataGrid.ScrollIntoView(LiegenschaftsAuswahlDataGrid.Items(index))
+                            grid.ScrollIntoView(grid.Items(index))
 
-                            LiegenschaftsAuswahlDataGrid.SelectedItem = LiegenschaftsAuswahlDataGrid.Items(index)
+                            grid.SelectedItem = grid.Items(index)
                             Exit For
                         End If
 
@@ -1399,7 +1390,7 @@ Partial Public Class RechnungDetailViewModel
         End Try
     End Sub
     Private Function OnCanNewZusatzRow(ByVal param As Object) As Boolean
-        If IsAlllowedToWrite() = True Then
+        If IsAllowedToWrite() = True Then
             Return True
         Else
             Return False
@@ -1432,7 +1423,7 @@ Partial Public Class RechnungDetailViewModel
     ''' default-info policy.
     ''' </summary>
     Private Function OnCanEditZusatzDefault(ByVal param As Object) As Boolean
-        If IsAlllowedToWrite() = True AndAlso m_SecPolicyZusatzinfoDefault.GroupLevel <= 500 AndAlso m_SecPolicyZusatzinfoDefault.AllowWrite = True Then
+        If IsAllowedToWrite() = True AndAlso m_SecPolicyZusatzinfoDefault.GroupLevel <= 500 AndAlso m_SecPolicyZusatzinfoDefault.AllowWrite = True Then
             Return True
         Else
             Return False
@@ -1463,7 +1454,7 @@ Partial Public Class RechnungDetailViewModel
         End Try
     End Sub
     Private Function OnCanDeleteRechnungsPos(ByVal param As Object) As Boolean
-        If IsAlllowedToWrite() = True Then
+        If IsAllowedToWrite() = True Then
             Return True
         Else
             Return False
@@ -1493,12 +1484,12 @@ Partial Public Class RechnungDetailViewModel
             Try
 
                 If param IsNot Nothing AndAlso TypeOf param Is System.Windows.Controls.DataGrid Then
-                    Dim LiegenschaftsAuswahlDataGrid As System.Windows.Controls.DataGrid = param
+                    Dim grid As System.Windows.Controls.DataGrid = param
                     For index = 0 To RechPos.Count - 1
                         If RechPos(index).Row Is neueZeile Then
-                            LiegenschaftsAuswahlDataGrid.ScrollIntoView(LiegenschaftsAuswahlDataGrid.Items(index))
+                            grid.ScrollIntoView(grid.Items(index))
 
-                            LiegenschaftsAuswahlDataGrid.SelectedItem = LiegenschaftsAuswahlDataGrid.Items(index)
+                            grid.SelectedItem = grid.Items(index)
                             Exit For
                         End If
 
@@ -1514,7 +1505,7 @@ Partial Public Class RechnungDetailViewModel
         End Try
     End Sub
     Private Function OnCanNewRechnungPos(ByVal param As Object) As Boolean
-        If IsAlllowedToWrite() = True Then
+        If IsAllowedToWrite() = True Then
             Return True
         Else
             Return False
@@ -1643,14 +1634,14 @@ Partial Public Class RechnungDetailViewModel
         End Try
     End Sub
     Private Function OnCanAddZuwAuftragsnr(ByVal param As Object) As Boolean
-        If IsAlllowedToWrite() = True Then
+        If IsAllowedToWrite() = True Then
             Return True
         Else
             Return False
         End If
     End Function
     Private Function OnCanAddZuwAuftragsnrPos(ByVal param As Object) As Boolean
-        If IsAlllowedToWrite() = True Then
+        If IsAllowedToWrite() = True Then
             Return True
         Else
             Return False
@@ -1712,13 +1703,13 @@ Partial Public Class RechnungDetailViewModel
                 ' Only an increase above the current position sum adds a row. Example: header net
                 ' 500, positions 350, so a new position with net 150 is added.
                 If m_LoadRechnung("Nettobetrag") > m_SummeNettoPos Then
-                    Dim newNode As DataRow = RechPos.Table.NewRow
+                    Dim neueZeile As DataRow = RechPos.Table.NewRow
                     ' The row is added before its values are set, so the ColumnChanged handler
                     ' fires for both assignments. Setting net first makes gross equal net; setting
                     ' MWST to 10 then turns 150 into a gross of 165.00.
-                    RechPos.Table.Rows.Add(newNode)
-                    newNode("Nettobetrag") = m_LoadRechnung("Nettobetrag") - m_SummeNettoPos
-                    newNode("MWST") = 10
+                    RechPos.Table.Rows.Add(neueZeile)
+                    neueZeile("Nettobetrag") = m_LoadRechnung("Nettobetrag") - m_SummeNettoPos
+                    neueZeile("MWST") = 10
 
                 End If
 
@@ -1740,8 +1731,6 @@ Partial Public Class RechnungDetailViewModel
 
         Try
 
-            Dim temp As DataRow
-            temp = tRechnung.Row
             If Not IsDBNull(tRechnung("Rechnungsnr")) AndAlso tRechnung("Rechnungsnr") <> String.Empty Then
 
 
@@ -1810,7 +1799,7 @@ Partial Public Class RechnungDetailViewModel
                 Return False
             End If
             If Not IsDBNull(tRechnung("Rechnungstyp")) Then
-                If tRechnung("Rechnungstyp") = 1 Then 'Baurechnung
+                If tRechnung("Rechnungstyp") = EnumRechnungstyp.Baurechnung Then
                     ' -1 is the value of the empty row added by InsertLeerzeileToDatatable, so it
                     ' counts as nothing selected.
                     If IsNumeric(tRechnung("SatzartId")) AndAlso tRechnung("SatzartId") <> -1 Then
@@ -1862,11 +1851,11 @@ Partial Public Class RechnungDetailViewModel
                 ' The question is asked only when notes already exist; an empty list is filled
                 ' without asking.
                 If Zustatzinfos.Table.Rows.Count = 0 OrElse MsgBox("Die Zusatzinformationen werden zurückgesetzt!" & vbNewLine & "Möchten Sie fortfahren?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Rechnungsverwaltung") = MsgBoxResult.Yes Then
-                    Dim dtDefautInfos As DataTable = DBLayer.GetRechnungZusatzinfoDefault(m_ds, SelectedRechnungstyp("AutoID"))
+                    Dim dtDefaultInfos As DataTable = DBLayer.GetRechnungZusatzinfoDefault(m_ds, SelectedRechnungstyp("AutoID"))
                     ' If no default table comes back, the current notes stay as they are.
-                    If Not dtDefautInfos Is Nothing Then
+                    If Not dtDefaultInfos Is Nothing Then
                         Zustatzinfos.Table.Rows.Clear()
-                        For Each tmp As DataRow In dtDefautInfos.Rows
+                        For Each tmp As DataRow In dtDefaultInfos.Rows
                             ' Only Info and Sort are copied from each default row.
                             Dim newLine As DataRow = Zustatzinfos.Table.NewRow
                             newLine("Info") = tmp("Info")
@@ -1890,8 +1879,8 @@ Partial Public Class RechnungDetailViewModel
     ''' IsQuittiert. DBNull counts as not quittiert. Every command's can-execute check goes through
     ''' this.
     ''' </summary>
-    Private Function IsAlllowedToWrite() As Boolean
-        Return CType(m_secPolicy.AllowWrite AndAlso (IsDBNull(LoadRechnung.Item("IsQuittiert")) OrElse Not LoadRechnung.Item("IsQuittiert")), Boolean)
+    Private Function IsAllowedToWrite() As Boolean
+        Return m_secPolicy.AllowWrite AndAlso (IsDBNull(LoadRechnung.Item("IsQuittiert")) OrElse Not LoadRechnung.Item("IsQuittiert"))
     End Function
 
 
