@@ -902,7 +902,8 @@ Partial Public Class RechnungDetailViewModel
                 End If
             End If
         Next
-        ' An empty header net parses as failed and leaves rechnungNetto at 0, so it is compared as 0.
+        ' An empty header net parses as failed and leaves rechnungNetto at 0, so it is compared
+        ' as 0.
         Decimal.TryParse(LoadRechnung(cntNetto).ToString, rechnungNetto)
         If Not IsDBNull(LoadRechnung(cntBrutto)) Then
             Decimal.TryParse(LoadRechnung(cntBrutto), rechnungBrutto)
